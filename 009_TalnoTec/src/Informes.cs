@@ -6,6 +6,29 @@ namespace TalnoTec
 
     public partial class Informes
     {
+        // The state every report shares: one report runs at a time on an instance. Each report
+        // clears ds, loads the layout (Cabecera and Detalle tables) from direccion and fills it.
+        private DataSet ds = new DataSet();
+        private string sql;
+        private string direccion;
+        private BD.ABD ser = new BD.ABD();
+        private SqlConnection sqlc = new SqlConnection(), sqlc1 = new SqlConnection();
+        private SqlCommand cmd = new SqlCommand(), cmd1 = new SqlCommand();
+        private SqlDataReader dr, dr1;
+        private SqlDataAdapter da;
+        private DataRow row;
+        private long empCodigo;
+        private string empDescripcion;
+
+        /// <summary>The reports of company empCodigo, named empDescripcion on their headers,
+        /// laid out by the report layout file at direccion.</summary>
+        public Informes(long empCodigo, string empDescripcion, string direccion)
+        {
+            this.empCodigo = empCodigo;
+            this.empDescripcion = empDescripcion;
+            this.direccion = direccion;
+        }
+
         public DataSet infControlFacturas(string desdeSucursal, string hastaSucursal, string desdeFecha, string hastaFecha, long codMoneda, string moneda, string cotizacion, int canDecimales, string TipoComprobante, string condiciones)
         {
             ds.Clear();
