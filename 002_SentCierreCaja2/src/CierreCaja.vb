@@ -107,7 +107,7 @@ Public Class CierreCaja
             sql = "SELECT CS.CODMONEDA, CS.COTIZACION1, CS.COTIZACION2, CS.SALDOCIERRE  AS SALDOINICIAL " & _
                         "FROM CAJACIERRE C, CAJASALDO CS " & _
                         "WHERE(C.NUMCIERRE = CS.NUMCIERRE) " & _
-                        "AND C.CODEMPRESA = 1 " & _
+                        "AND C.CODEMPRESA = " & codEmpresa & " " & _
                         "AND C.NUMCIERRE = ((SELECT MAX(NUMCIERRE) FROM CAJACIERRE) - 1) " & _
                         "AND CS.CODMONEDA NOT IN(SELECT CODMONEDA FROM CAJASALDO WHERE NUMCIERRE = C.NUMCIERRE + 1) AND CS.SALDOCIERRE <> 0 "
             cmd.CommandText = sql

@@ -85,6 +85,7 @@ Public Class CierreCaja
                 Me.importe = dtSaldo.Rows(Me.i)("Importe")
                 Me.importe = Me.importe.Replace(".", "")
                 Me.importe = Me.importe.Replace(",", ".")
+                Me.moneda = dtSaldo.Rows(Me.i)("CodMoneda")
                 Me.sql = ""
 
                 ' The opening balance is the closing balance of the same currency in this
