@@ -107,10 +107,9 @@ namespace TalnoTec
                     Int32 vMes = vFecha.Month;
                     // FECHACOBRO arrives as text in dd/mm/yyyy form (style 103) and is parsed with
                     // the current culture. A culture that reads month first swaps day and month or
-                    // fails. Substring(8, 2) assumes the culture prints dates as dd/MM/yyyy. For
-                    // example, "05/03/2024 00:00:00" gives "24", the last two digits of the year.
+                    // fails. The year is printed with its last two digits, e.g. "24" for 2024.
                     // The space runs place day, month and year on the preprinted form.
-                    row["Campo5"] = Convert.ToString(vFecha.Day) + "                        " + textomes(ref vMes).ToUpper() + "                       " + Convert.ToString(vFecha).Substring(8, 2);
+                    row["Campo5"] = Convert.ToString(vFecha.Day) + "                        " + textomes(ref vMes).ToUpper() + "                       " + vFecha.ToString("yy");
                     row["Campo6"] = TablaCobranzas.Rows[j]["CLIENTE"] + " ( " + TablaCobranzas.Rows[j]["NUMCLIENTE"] + " )";
                     // The receipt amount is written in words, followed by a dash filler so nothing
                     // can be added after it.
@@ -185,10 +184,9 @@ namespace TalnoTec
                     row["Campo1"] = 1;
                     DateTime vFecha = Convert.ToDateTime(TablaCobranzas.Rows[j]["FECHACOBRO"]);
                     Int32 vMes = vFecha.Month;
-                    // This uses the same culture-dependent date layout as the payment receipt: the
-                    // day, month name and two-digit year come from the current culture's date
-                    // format.
-                    row["Campo5"] = Convert.ToString(vFecha.Day) + "                        " + textomes(ref vMes).ToUpper() + "                       " + Convert.ToString(vFecha).Substring(8, 2);
+                    // This uses the same date layout as the payment receipt: day, month name and
+                    // two-digit year.
+                    row["Campo5"] = Convert.ToString(vFecha.Day) + "                        " + textomes(ref vMes).ToUpper() + "                       " + vFecha.ToString("yy");
                     row["Campo6"] = TablaCobranzas.Rows[j]["OBSERVACION"];
                     row["Campo9"] = Funcion.Funcion.NumeroaLetras(Convert.ToDecimal(TablaCobranzas.Rows[j]["IMPORTE"])) + ".------";
                     row["Numero9"] = TablaCobranzas.Rows[j]["IMPORTE"];
