@@ -86,4 +86,12 @@ Public Class TipoListaPrecioPrueba
         Assert.Equal({1D, 3D}, Columna(tipo.DsRecorrerCodigo(1)))
     End Sub
 
+    <Fact>
+    Public Sub InsertarConUnErrorDelServidorDaFalseYNoGuardaNada()
+        ' "abc" is no number: the server refuses the INSERT, the call rolls back and gives False.
+        Assert.False(tipo.Insertar("L1", "Costo", "Tipo de Lista", 0, 0, "0", "abc", 7, 1))
+        Assert.Equal(0, BaseDatos.Tabla("SELECT * FROM TIPOLISTA").Rows.Count)
+        Assert.Empty(Auditado("Tipo de Lista"))
+    End Sub
+
 End Class
