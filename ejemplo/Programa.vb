@@ -1,6 +1,4 @@
 ' Example: creates two price list types and a price, then prints what the parts give back.
-Imports System.Globalization
-Imports System.Threading
 
 Module Programa
 

@@ -1,5 +1,3 @@
-Imports System.Configuration
-
 ''' <summary>
 ''' Opens and closes the connections to the database. The connection string is the one named
 ''' "BD" in the calling program's configuration file (connectionStrings section).

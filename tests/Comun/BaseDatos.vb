@@ -1,10 +1,6 @@
 ' Test helper shared by the VB test projects: starts the SQL Server stand-in (stubs/SqlStandIn) with
 ' the schema db/schema.sql on the port of the "BD" connection string in the project's App.config,
 ' sets the es-PY culture the parts expect, and reads and writes rows directly for the tests.
-Imports System.Configuration
-Imports System.Globalization
-Imports System.IO
-Imports System.Threading
 
 Public NotInheritable Class BaseDatos
 
