@@ -13,7 +13,7 @@ Public Class IVAPrueba
 
     ' "code:priority" of every rate, by code.
     Private Shared Function Prioridades() As String
-        Return String.Join(" ", BaseDatos.Tabla("SELECT CODIVA, PRIORIDAD FROM IVA ORDER BY CODIVA").Rows.Cast(Of DataRow).Select(Function(f) f(0) & ":" & f(1)))
+        Return Pares("SELECT CODIVA, PRIORIDAD FROM IVA ORDER BY CODIVA")
     End Function
 
     <Fact>

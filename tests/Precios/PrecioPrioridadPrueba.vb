@@ -16,7 +16,7 @@ Public Class PrecioPrioridadPrueba
 
     ' "code:order" of every priority, by code.
     Private Shared Function Ordenes() As String
-        Return String.Join(" ", BaseDatos.Tabla("SELECT CODPRIORIDAD, ORDEN FROM PRECIOPRIORIDAD ORDER BY CODPRIORIDAD").Rows.Cast(Of DataRow).Select(Function(f) f(0) & ":" & f(1)))
+        Return Pares("SELECT CODPRIORIDAD, ORDEN FROM PRECIOPRIORIDAD ORDER BY CODPRIORIDAD")
     End Function
 
     <Fact>

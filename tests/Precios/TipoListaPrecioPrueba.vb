@@ -13,6 +13,11 @@ Friend Module Leer
         Return dt.Rows.Cast(Of DataRow).Select(Function(f) CDec(f(0))).ToArray()
     End Function
 
+    ''' <summary>"first:second" of every row sql gives back, joined with spaces.</summary>
+    Function Pares(ByVal sql As String) As String
+        Return String.Join(" ", BaseDatos.Tabla(sql).Rows.Cast(Of DataRow).Select(Function(f) f(0) & ":" & f(1)))
+    End Function
+
     ''' <summary>The audit rows of a table as "CODIGO|DESCRIPCION|ALTA|MODIFICACION|BAJA|CODUSUARIO|CODEMPRESA".</summary>
     Function Auditado(ByVal tabla As String) As String()
         Return BaseDatos.Tabla("SELECT * FROM AUDITORIATABLA WHERE TABLA = '" & tabla & "'").Rows.Cast(Of DataRow) _
