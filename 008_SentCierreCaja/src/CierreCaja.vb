@@ -199,7 +199,9 @@ Public Class CierreCaja
             MsgBox(ex.ToString)
             Return False
         Finally
-            dr.Close()
+            If Not dr Is Nothing Then
+                dr.Close()
+            End If
             Me.ser.Cerrar(cnn)
 
         End Try
@@ -270,7 +272,9 @@ Public Class CierreCaja
             MsgBox(ex.ToString)
             Return False
         Finally
-            dr.Close()
+            If Not dr Is Nothing Then
+                dr.Close()
+            End If
             Me.ser.Cerrar(cnn)
         End Try
     End Function
@@ -301,7 +305,9 @@ Public Class CierreCaja
             MsgBox(ex.ToString)
             Return False
         Finally
-            dr.Close()
+            If Not dr Is Nothing Then
+                dr.Close()
+            End If
             Me.ser.Cerrar(cnn)
         End Try
 

@@ -50,7 +50,7 @@ namespace SqlStandIn
     //       // Runs a batch; appends one item a statement to output as it goes; on a T-SQL error
     //       // throws SqlErrorException, leaving the items of the statements before it in output.
     //       public void Execute(string sql, IList<BatchParameter> parameters, List<BatchItem> output);
-    //       public void Begin(string name); public void Commit(); public void Rollback();
+    //       public void Begin(string name, bool snapshot = false); public void Commit(); public void Rollback();
     //       public bool InTransaction { get; }
     //   }
     // One Session a connection; many sessions run at once on one Database (the engine locks per batch).

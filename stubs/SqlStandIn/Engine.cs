@@ -26,6 +26,7 @@ namespace SqlStandIn
     {
         internal readonly object Lock = new();
         internal readonly Dictionary<string, Table> Tables = new(StringComparer.OrdinalIgnoreCase);
+        internal bool AllowSnapshot; // set by the script's ALTER DATABASE ... SET ALLOW_SNAPSHOT_ISOLATION
 
         /// <summary>Creates the tables of the script's CREATE TABLE statements and runs its other statements.</summary>
         public Database(string schemaScript)
@@ -35,6 +36,9 @@ namespace SqlStandIn
                 foreach (var st in b.Statements)
                 {
                     if (st is CreateTableStatement ct) AddTable(ct);
+                    else if (st is AlterDatabaseSetStatement ad)
+                        foreach (var o in ad.Options.OfType<OnOffDatabaseOption>().Where(o => o.OptionKind == DatabaseOptionKind.AllowSnapshotIsolation))
+                            AllowSnapshot = o.OptionState == OptionState.On;
                     else if (st is not (CreateIndexStatement or AlterTableStatement or PredicateSetStatement or UseStatement))
                         lock (Lock) new Batch(this, s, new List<BatchItem>()).Exec(st);
                 }
@@ -74,7 +78,7 @@ namespace SqlStandIn
     {
         readonly Database db;
         readonly List<Action> undo = new();
-        bool inTran;
+        bool inTran, snapshot;
         internal object? LastIdentity;
         internal Session(Database db) { this.db = db; }
 
@@ -82,10 +86,12 @@ namespace SqlStandIn
 
         public void Execute(string sql, IList<BatchParameter> parameters, List<BatchItem> output)
         {
+            if (inTran && snapshot && !db.AllowSnapshot)
+                throw V.Err(3952, "Snapshot isolation transaction failed accessing the database because snapshot isolation is not allowed in this database. Use ALTER DATABASE to allow snapshot isolation.");
             lock (db.Lock) new Batch(db, this, output).Run(sql, parameters);
         }
 
-        public void Begin(string name) { lock (db.Lock) inTran = true; }
+        public void Begin(string name, bool snapshot = false) { lock (db.Lock) { inTran = true; this.snapshot = snapshot; } }
         public void Commit() { lock (db.Lock) { undo.Clear(); inTran = false; } }
         public void Rollback() { lock (db.Lock) { UndoTo(0); inTran = false; } }
 

@@ -231,7 +231,7 @@ namespace SqlStandIn
             int request = r.U16();
             switch (request)
             {
-                case 5: r.U8(); Begin(Name(r)); break;
+                case 5: { int level = r.U8(); Begin(Name(r), level); break; }
                 case 7:
                 case 8:
                     {
@@ -244,7 +244,7 @@ namespace SqlStandIn
                         if (request == 7) Session.Commit(); else Session.Rollback();
                         w.EnvChangeBytes(request == 7 ? 9 : 10, null, transactionId);
                         transactionId = null; savePoints.Clear();
-                        if (beginAgain) { r.U8(); Begin(r.More ? Name(r) : name); }
+                        if (beginAgain) { int level = r.U8(); Begin(r.More ? Name(r) : name, level); }
                         break;
                     }
                 case 9: savePoints.Add(Name(r)); break; // accepted; rolling back to one is not supported
@@ -256,9 +256,10 @@ namespace SqlStandIn
         // The name is B_VARCHAR with its length in bytes as the client sends it.
         static string Name(TdsReader r) => r.Unicode(r.U8() / 2);
 
-        void Begin(string name)
+        // Isolation level 5 is snapshot.
+        void Begin(string name, int level)
         {
-            Session.Begin(name);
+            Session.Begin(name, level == 5);
             transactionId = BitConverter.GetBytes(System.Threading.Interlocked.Increment(ref lastTransactionId));
             w.EnvChangeBytes(8, transactionId, null);
         }
