@@ -29,10 +29,10 @@ Public Class sentPrecioPrioridad
         cmd.Transaction = myTrans
         Try
             sql = ""
-            ' Opens a slot at @ORDEN by moving entries from @ORDEN up to, but not including,
-            ' @ORDENANTERIOR down one place. With orden 3 and ordenanterior 6, orders 3, 4 and 5
+            ' Opens a slot at @ORDEN by moving the company's entries from @ORDEN up to, but not
+            ' including, @ORDENANTERIOR down one place. With orden 3 and ordenanterior 6, orders 3, 4 and 5
             ' become 4, 5 and 6. If orden is not below ordenanterior, no rows move.
-            sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN+1 WHERE ORDEN >= @ORDEN and ORDEN < @ORDENANTERIOR "
+            sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN+1 WHERE ORDEN >= @ORDEN and ORDEN < @ORDENANTERIOR AND CODEMPRESA = @CODEMPRESA "
 
             ' The new code is one above the highest code in the whole table, or 1 when the table
             ' is empty. Running the shift and the insert as one batch keeps them in the same
@@ -84,14 +84,14 @@ Public Class sentPrecioPrioridad
             ' When the order is unchanged, only the row update below runs.
             If ordenanterior <> orden Then
                 If ordenanterior < orden Then
-                    ' Moving to a later place, for example from 2 to 5, turns orders 3, 4 and 5
-                    ' into 2, 3 and 4. The edited row's own order is outside both ranges, so the
+                    ' Moving to a later place, for example from 2 to 5, turns the company's orders
+                    ' 3, 4 and 5 into 2, 3 and 4. The edited row's own order is outside both ranges, so the
                     ' last UPDATE places it.
-                    sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN - 1 WHERE ORDEN > @ORDENANTERIOR and ORDEN <= @ORDEN "
+                    sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN - 1 WHERE ORDEN > @ORDENANTERIOR and ORDEN <= @ORDEN AND CODEMPRESA = @CODEMPRESA "
                 Else
-                    ' Moving to an earlier place, for example from 5 to 2, turns orders 2, 3 and 4
-                    ' into 3, 4 and 5.
-                    sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN + 1 WHERE ORDEN >= @ORDEN and ORDEN < @ORDENANTERIOR "
+                    ' Moving to an earlier place, for example from 5 to 2, turns the company's orders
+                    ' 2, 3 and 4 into 3, 4 and 5.
+                    sql = "UPDATE PRECIOPRIORIDAD SET ORDEN = ORDEN + 1 WHERE ORDEN >= @ORDEN and ORDEN < @ORDENANTERIOR AND CODEMPRESA = @CODEMPRESA "
                 End If
             End If
 
@@ -106,6 +106,7 @@ Public Class sentPrecioPrioridad
             cmd.Parameters.AddWithValue("@DESPRIORIDAD", If(descripcion, String.Empty))
             cmd.Parameters.AddWithValue("@CODUSUARIO", codUsuario)
             cmd.Parameters.AddWithValue("@CODPRIORIDAD", codigo)
+            cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
             cmd.Parameters.Clear()
@@ -219,6 +220,7 @@ Public Class sentPrecioPrioridad
                 ser.Cerrar(sqlc)
             End Try
         Finally
+            ser.Cerrar(sqlc)
         End Try
     End Function
 

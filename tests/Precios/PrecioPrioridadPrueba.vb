@@ -40,6 +40,16 @@ Public Class PrecioPrioridadPrueba
     End Sub
 
     <Fact>
+    Public Sub InsertarYModificarNoMuevenLasDeOtraEmpresa()
+        Sembrar(5)
+        BaseDatos.Ejecutar("INSERT INTO PRECIOPRIORIDAD(CODPRIORIDAD, ORDEN, CODEMPRESA) VALUES(9, 3, 2)")
+        Assert.True(prioridad.Insertar("P10", "Nueva", 3, 6, 7, 1))
+        Assert.Equal("1:1 2:2 3:4 4:5 5:6 9:3 10:3", Ordenes())
+        Assert.True(prioridad.Modificar(2, "P2", "Segunda", 5, 2, 7, 1))
+        Assert.Equal("1:1 2:5 3:3 4:4 5:6 9:3 10:2", Ordenes())
+    End Sub
+
+    <Fact>
     Public Sub EliminarBorraLaPrioridadYLoAudita()
         Sembrar(2)
         Assert.True(prioridad.Eliminar(2, "P2", "Prioridad 2", 2, 2, 7, 1))
