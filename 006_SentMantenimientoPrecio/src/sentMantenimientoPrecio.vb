@@ -140,7 +140,7 @@ Public Class sentMantenimientoPrecio
                     sql = sql + "INSERT INTO PRECIO(CODPRODUCTO, CODSUCURSAL, CODLISTA, CODTIPOCLIENTE, " & _
                     " CODMONEDA,CODEMPRESA, PRECIOVENTA,CODPRIORIDAD,CODLISTABASE,PORCENTAJE,REDONDEO, " & _
                     " CODUSUARIO, FECGRA,ESTADO) " & vbCrLf & _
-                    " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente.Rows(i)("CODLISTA") & ", 1, " & dtdependiente.Rows(i)("CODMONEDA") & ",  " & _
+                    " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente.Rows(i)("CODLISTA") & ", 1, " & CodMoneda & ",  " & _
                     Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & CodLista & ", " & cod_lista_base & ",  " & _
                     dtdependiente.Rows(i)("REDONDEO") & ", " & Codigo_Usuario & ", GETDATE(), 0 )" & vbCrLf
 
@@ -180,7 +180,7 @@ Public Class sentMantenimientoPrecio
                             sql = sql & "INSERT INTO PRECIO(CODPRODUCTO, CODSUCURSAL, CODLISTA, CODTIPOCLIENTE, " & _
                             " CODMONEDA,CODEMPRESA, PRECIOVENTA,CODPRIORIDAD,CODLISTABASE,PORCENTAJE,REDONDEO, " & _
                             " CODUSUARIO, FECGRA,ESTADO) " & vbCrLf & _
-                            " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente2.Rows(ii)("CODLISTA") & ", 1, " & dtdependiente2.Rows(ii)("CODMONEDA") & ",  " & _
+                            " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente2.Rows(ii)("CODLISTA") & ", 1, " & CodMoneda & ",  " & _
                             Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & dtdependiente.Rows(i)("CODLISTA") & ", " & cod_lista_base & ",  " & _
                             dtdependiente2.Rows(ii)("REDONDEO") & ", " & Codigo_Usuario & ", GETDATE(), 0 )" & vbCrLf
                         End If
@@ -459,7 +459,7 @@ Public Class sentMantenimientoPrecio
                     sql = sql + "INSERT INTO PRECIO(CODPRODUCTO, CODSUCURSAL, CODLISTA, CODTIPOCLIENTE, " & _
                     " CODMONEDA,CODEMPRESA, PRECIOVENTA,CODPRIORIDAD,CODLISTABASE,PORCENTAJE,REDONDEO, " & _
                     " CODUSUARIO, FECGRA,ESTADO) " & vbCrLf & _
-                    " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente.Rows(i)("CODLISTA") & ", 1, " & dtdependiente.Rows(i)("CODMONEDA") & ",  " & _
+                    " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente.Rows(i)("CODLISTA") & ", 1, " & CodMoneda & ",  " & _
                     Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & CodLista & ", " & cod_lista_base & ",  " & _
                     dtdependiente.Rows(i)("REDONDEO") & ", " & Codigo_Usuario & ", GETDATE(), 0 )" & vbCrLf
 
@@ -498,7 +498,7 @@ Public Class sentMantenimientoPrecio
                             sql = sql & "INSERT INTO PRECIO(CODPRODUCTO, CODSUCURSAL, CODLISTA, CODTIPOCLIENTE, " & _
                             " CODMONEDA,CODEMPRESA, PRECIOVENTA,CODPRIORIDAD,CODLISTABASE,PORCENTAJE,REDONDEO, " & _
                             " CODUSUARIO, FECGRA,ESTADO) " & vbCrLf & _
-                            " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente2.Rows(ii)("CODLISTA") & ", 1, " & dtdependiente2.Rows(ii)("CODMONEDA") & ",  " & _
+                            " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente2.Rows(ii)("CODLISTA") & ", 1, " & CodMoneda & ",  " & _
                             Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & dtdependiente.Rows(i)("CODLISTA") & ", " & cod_lista_base & ",  " & _
                             dtdependiente2.Rows(ii)("REDONDEO") & ", " & Codigo_Usuario & ", GETDATE(), 0 )" & vbCrLf
                         End If
@@ -631,6 +631,7 @@ Public Class sentMantenimientoPrecio
                 ser.Cerrar(sqlc)
             End Try
         Finally
+            ser.Cerrar(sqlc)
         End Try
     End Function
 
@@ -666,6 +667,7 @@ Public Class sentMantenimientoPrecio
                 ser.Cerrar(sqlc)
             End Try
         Finally
+            ser.Cerrar(sqlc)
         End Try
     End Function
 

@@ -39,6 +39,17 @@ Public Class MantenimientoPrecioPrueba
     End Sub
 
     <Fact>
+    Public Sub LasListasDependientesSeGuardanEnLaMonedaDelPrecio()
+        BaseDatos.Ejecutar("UPDATE TIPOLISTA SET CODMONEDA = NULL WHERE CODLISTA = 2")
+        Precio(1, 1, 50D)
+        Assert.True(mant.Modificar(1, 1, 1, 1, 1, "100", "0", "0", "0", 7, 1, 1))
+        Assert.Equal("1:1 2:1 3:1", Pares("SELECT CODLISTA, CODMONEDA FROM PRECIO ORDER BY CODLISTA"))
+        BaseDatos.Vaciar("PRECIO")
+        Assert.True(mant.Insertar(1, 1, 1, 1, 1, "100", "0", "0", "0", 7, 1, 1))
+        Assert.Equal("1:1 2:1 3:1", Pares("SELECT CODLISTA, CODMONEDA FROM PRECIO ORDER BY CODLISTA"))
+    End Sub
+
+    <Fact>
     Public Sub InsertarMigracionGuardaSoloEsePrecio()
         Assert.True(mant.InsertarMigracion(1, 1, 1, 1, 1, "1234.56", "0", "0", "0", 7, 1, 1))
         Assert.Equal({1234.56D}, Precios())
