@@ -40,10 +40,10 @@ Public Class IVA
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
         ' Only a rate saved with priority 1 triggers the check, and existing priorities are then
-        ' set to 0 through EstablerPrioridad.
+        ' set to 0 through EstablerPrioridad, inside this transaction.
         If (prioridad = 1) Then
             If objFuncion.ExistePrioridad("IVA", "CODIVA", codEmpresa, "codempresa", "prioridad") Then
-                objFuncion.EstablerPrioridad("IVA", codUsuario, codEmpresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0)
+                objFuncion.EstablerPrioridad("IVA", codUsuario, codEmpresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0, myTrans)
             End If
         End If
         ' Val returns 0 for an empty, non-numeric or zero account, so such values are stored as
@@ -109,7 +109,7 @@ Public Class IVA
         cmd.Transaction = myTrans
         If (prioridad = 1) Then
             If objFuncion.ExistePrioridad("IVA", "CODIVA", codempresa, "codempresa", "prioridad") Then
-                objFuncion.EstablerPrioridad("IVA", codUsuario, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0)
+                objFuncion.EstablerPrioridad("IVA", codUsuario, codempresa, "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0, myTrans)
             End If
         End If
         If (Val(cuenta_debe) = 0) Then
@@ -251,8 +251,11 @@ Public Class IVA
               " WHERE I.CODIVA = " & codigo_de_busqueda & " AND I.CODEMPRESA = " & cod_empresa & ""
         da = New SqlDataAdapter(sql, cnn)
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
 

@@ -18,18 +18,18 @@ Public Class Funcion
         Return Consultar("SELECT COUNT(" & campoCodigo & ") FROM " & tabla & " WHERE " & campoPrioridad & " = 1 AND " & campoEmpresa & " = @VALOR", codEmpresa) > 0
     End Function
 
-    ''' <summary>Sets campoPrioridad to valor in every row of the company, recording who changed them and when.</summary>
-    Public Sub EstablerPrioridad(ByVal tabla As String, ByVal codUsuario As Long, ByVal codEmpresa As Long, ByVal campoUsuario As String, ByVal campoFecha As String, ByVal campoEmpresa As String, ByVal campoPrioridad As String, ByVal valor As Integer)
-        Dim conexion As SqlConnection = ser.Abrir()
+    ''' <summary>Sets campoPrioridad to valor in every row of the company, recording who changed them and when; inside the caller's transaction when one is given.</summary>
+    Public Sub EstablerPrioridad(ByVal tabla As String, ByVal codUsuario As Long, ByVal codEmpresa As Long, ByVal campoUsuario As String, ByVal campoFecha As String, ByVal campoEmpresa As String, ByVal campoPrioridad As String, ByVal valor As Integer, Optional ByVal transaccion As SqlTransaction = Nothing)
+        Dim conexion As SqlConnection = If(transaccion Is Nothing, ser.Abrir(), transaccion.Connection)
         Try
-            Using cmd As New SqlCommand("UPDATE " & tabla & " SET " & campoPrioridad & " = @PRIORIDAD, " & campoUsuario & " = @USUARIO, " & campoFecha & " = GETDATE() WHERE " & campoEmpresa & " = @EMPRESA", conexion)
+            Using cmd As New SqlCommand("UPDATE " & tabla & " SET " & campoPrioridad & " = @PRIORIDAD, " & campoUsuario & " = @USUARIO, " & campoFecha & " = GETDATE() WHERE " & campoEmpresa & " = @EMPRESA", conexion, transaccion)
                 cmd.Parameters.AddWithValue("@PRIORIDAD", valor)
                 cmd.Parameters.AddWithValue("@USUARIO", codUsuario)
                 cmd.Parameters.AddWithValue("@EMPRESA", codEmpresa)
                 cmd.ExecuteNonQuery()
             End Using
         Finally
-            ser.Cerrar(conexion)
+            If transaccion Is Nothing Then ser.Cerrar(conexion)
         End Try
     End Sub
 
