@@ -106,7 +106,7 @@ namespace TalnoTec
         public DataSet infDiarioCaja(string desdeCaja, string hastaCaja, string desdeFecha, string hastaFecha, string desdeHora, string hastaHora, bool hora, long codMoneda, string moneda, string cotizacion, int canDecimales, int tipo, string condicionesIngreso, string condicionesEgreso)
         {
 
-            string fechaSql="";
+            string fechaSql="", cajaSql="";
             ds.Clear();
             sql = "";
             
@@ -161,9 +161,10 @@ namespace TalnoTec
 
                 while (dr.Read())
                 {
-                    if (Microsoft.VisualBasic.CompilerServices.Operators.ConditionalCompareObjectNotEqual(fechaSql, dr["FECHA"], false))
+                    if (Microsoft.VisualBasic.CompilerServices.Operators.ConditionalCompareObjectNotEqual(fechaSql, dr["FECHA"], false) || cajaSql != Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dr["NUMCAJA"]))
                     {
                         fechaSql = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dr["FECHA"]);
+                        cajaSql = Microsoft.VisualBasic.CompilerServices.Conversions.ToString(dr["NUMCAJA"]);
                         cmd1.Parameters.Clear();
                         cmd1.Parameters.AddWithValue("@numCajaSaldo", dr["NUMCAJA"]);
                         cmd1.Parameters.AddWithValue("@fechaSaldo", fechaSql);

@@ -87,6 +87,22 @@ INSERT INTO CAJASALDO (NUMCIERRE, CODMONEDA, COTIZACION1, SALDOINICIAL, SALDOCIE
         }
 
         [Fact]
+        public void InfDiarioCajaDaLosSaldosDeCadaCajaDelMismoDia()
+        {
+            Sql(@"INSERT INTO CAJA (NUMCAJA, NUMEROCAJA, CODCOBRADOR) VALUES (2, 'CJ2', 1);
+INSERT INTO CAJAINGRESOS (CODINGRESO, TIPOINGRESO, CODEMPRESA, NUMCAJA, CODMONEDA, CODTIPOEGRESO, COTIZACION1, IMPORTE, FECINGRESO) VALUES
+(1, 1, 1, 1, 1, 1, 1, 50000, '05/03/2024'), (2, 1, 1, 2, 1, 1, 1, 30000, '05/03/2024');
+INSERT INTO CAJACIERRE (NUMCIERRE, NUMCAJA, CODEMPRESA, FECCIERRE) VALUES (1, 1, 1, '05/03/2024'), (2, 2, 1, '05/03/2024');
+INSERT INTO CAJASALDO (NUMCIERRE, CODMONEDA, COTIZACION1, SALDOINICIAL, SALDOCIERRE) VALUES (1, 1, 1, 10000, 60000), (2, 1, 1, 20000, 50000);");
+            var ds = Inf().infDiarioCaja("CJ1", "CJ2", "05/03/2024", "05/03/2024", "", "", false, 1, "GUARANIES", "1", 0, 1,
+                " AND CI.FECINGRESO = '05/03/2024'", " AND CE.FECHAMOVIMIENTO = '05/03/2024'");
+            Assert.Equal(new[] {
+                "CJ1 - ANA|SALDO INICIAL|10000", "CJ1 - ANA|SALDO REAL|60000", "CJ1 - ANA|INGRESO VARIO|50000",
+                "CJ2 - ANA|SALDO INICIAL|20000", "CJ2 - ANA|SALDO REAL|50000", "CJ2 - ANA|INGRESO VARIO|30000" },
+                Filas(ds, "Campo2", "Campo3", "Numero1"));
+        }
+
+        [Fact]
         public void InfPlanillaRendicionCajaAgrupaPorTituloConTarjetasYNotasDeCredito()
         {
             CajaDia(4);
