@@ -413,6 +413,7 @@ namespace TalnoTec
             }
             finally
             {
+                ser.Cerrar(ref sqlc);
             }
             return ds;
 

@@ -174,6 +174,7 @@ namespace TalnoTec
             }
             finally
             {
+                ser.Cerrar(ref sqlc);
             }
             return ds;
         }
