@@ -81,11 +81,11 @@ Public Class CierreCaja
 
 
                 sql = ""
-                ' At this point MAX(NUMCIERRE) already includes the closing inserted above, so MAX
-                ' - 1 is the previous closing. Its closing balance for the currency becomes this
+                ' The previous closing is this register's latest one for the company, leaving out
+                ' the closing inserted above. Its closing balance for the currency becomes this
                 ' opening balance, or 0 when there is none.
                 sql = "DECLARE @SALDOINICIAL NUMERIC(18,5) SET @SALDOINICIAL = ISNULL((SELECT CS.SALDOCIERRE  AS SALDOINICIAL FROM CAJACIERRE C, CAJASALDO CS WHERE C.NUMCIERRE = CS.NUMCIERRE AND C.CODEMPRESA = " & codEmpresa & _
-                " AND C.NUMCIERRE = ((SELECT MAX(NUMCIERRE) FROM CAJACIERRE) - 1) AND CS.CODMONEDA = @CODMONEDA ), 0) " & _
+                " AND C.NUMCIERRE = (SELECT MAX(CCI.NUMCIERRE) FROM CAJACIERRE CCI WHERE CCI.NUMCIERRE <> " & maximo & " AND CCI.NUMCAJA = " & numCaja & " AND CCI.CODEMPRESA = " & codEmpresa & ") AND CS.CODMONEDA = @CODMONEDA ), 0) " & _
                 "INSERT INTO CAJASALDO(NUMCIERRE,CODMONEDA, COTIZACION1, COTIZACION2, SALDOINICIAL, SALDOCIERRE) " & _
                 "VALUES(" & maximo & ", @CODMONEDA, @COTIZACION1, @COTIZACION2, @SALDOINICIAL, @IMPORTE) "
                 cmd.CommandText = sql
@@ -101,15 +101,15 @@ Public Class CierreCaja
 
             sql = ""
 
-            ' Carries forward every currency that had a non-zero closing balance in the previous
-            ' closing but was not saved in the new one. It keeps the old balance as the opening
+            ' Carries forward every currency that had a non-zero closing balance in this register's
+            ' previous closing but was not saved in the new one. It keeps the old balance as the opening
             ' balance and 0 as the closing balance.
             sql = "SELECT CS.CODMONEDA, CS.COTIZACION1, CS.COTIZACION2, CS.SALDOCIERRE  AS SALDOINICIAL " & _
                         "FROM CAJACIERRE C, CAJASALDO CS " & _
                         "WHERE(C.NUMCIERRE = CS.NUMCIERRE) " & _
                         "AND C.CODEMPRESA = " & codEmpresa & " " & _
-                        "AND C.NUMCIERRE = ((SELECT MAX(NUMCIERRE) FROM CAJACIERRE) - 1) " & _
-                        "AND CS.CODMONEDA NOT IN(SELECT CODMONEDA FROM CAJASALDO WHERE NUMCIERRE = C.NUMCIERRE + 1) AND CS.SALDOCIERRE <> 0 "
+                        "AND C.NUMCIERRE = (SELECT MAX(CCI.NUMCIERRE) FROM CAJACIERRE CCI WHERE CCI.NUMCIERRE <> " & maximo & " AND CCI.NUMCAJA = " & numCaja & " AND CCI.CODEMPRESA = " & codEmpresa & ") " & _
+                        "AND CS.CODMONEDA NOT IN(SELECT CODMONEDA FROM CAJASALDO WHERE NUMCIERRE = " & maximo & ") AND CS.SALDOCIERRE <> 0 "
             cmd.CommandText = sql
             dr = cmd.ExecuteReader()
             Try

@@ -75,6 +75,19 @@ Public Class CierreCaja2Prueba
                      Filas("SELECT CODMONEDA, COTIZACION1, COTIZACION2, SALDOINICIAL, SALDOCIERRE FROM CAJASALDO WHERE NUMCIERRE = 2 ORDER BY CODMONEDA"))
     End Sub
 
+    ' Register 2's later closing must not count for register 1.
+    <Fact>
+    Public Sub RealizarCierre_SaldoInicialDelCierreAnteriorDeLaCaja()
+        Cierre(1, 1, 1, New Date(2024, 3, 10))
+        Saldo(1, 1, 100000) : Saldo(1, 2, 50)
+        Cierre(2, 2, 1, New Date(2024, 3, 12))
+        Saldo(2, 1, 777)
+
+        Assert.True(caja.RealizarCierre(1, 5, 7, 1, "15/03/2024", Grilla(1, "1.000")))
+
+        Assert.Equal("1;100000;1000 | 2;50;0", Filas("SELECT CODMONEDA, SALDOINICIAL, SALDOCIERRE FROM CAJASALDO WHERE NUMCIERRE = 3 ORDER BY CODMONEDA"))
+    End Sub
+
     <Fact>
     Public Sub RealizarCierre_PrimerCierreAbreConSuFechaYSaldoCero()
         Assert.True(caja.RealizarCierre(1, 5, 7, 1, "15/03/2024", Grilla(1, "1.000")))
