@@ -158,6 +158,7 @@ Public Class CierreCaja
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
 
     End Function

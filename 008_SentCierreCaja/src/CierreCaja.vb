@@ -163,6 +163,7 @@ Public Class CierreCaja
             MsgBox(ex.Message)
             Return False
         Finally
+            Me.ser.Cerrar(cnn)
         End Try
     End Function
 
