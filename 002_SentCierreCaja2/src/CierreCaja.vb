@@ -222,11 +222,12 @@ Public Class CierreCaja
             cmd.Connection = cnn
             cmd.CommandText = sql
 
-            ' The reader is returned open on an open connection, and the caller must close it. On
-            ' error the function returns Nothing.
-            rdr = cmd.ExecuteReader()
+            ' The reader is returned open, and the caller must close it; closing it closes the
+            ' connection. On error the connection is closed and the function returns Nothing.
+            rdr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return rdr
         Catch ex As Exception
+            ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
 

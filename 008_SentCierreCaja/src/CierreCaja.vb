@@ -230,11 +230,12 @@ Public Class CierreCaja
             cmd.CommandText = sql
 
             Dim dr As SqlDataReader
-            ' The reader is returned open, so the caller must close it; the connection stays open.
-            ' On error the function returns Nothing.
-            dr = cmd.ExecuteReader()
+            ' The reader is returned open, so the caller must close it; closing it closes the
+            ' connection. On error the connection is closed and the function returns Nothing.
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
+            Me.ser.Cerrar(cnn)
             MsgBox(ex.ToString)
         Finally
 
