@@ -35,11 +35,6 @@ Public Class CierreCaja
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir()
 
-        maximo = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
-        ' Numbering starts at 1 when the lookup yields 0.
-        If maximo = 0 Then
-            maximo = 1
-        End If
         ' The rollback below uses this same transaction name. Snapshot isolation requires the
         ' database to allow it, or this call throws.
         myTrans = cnn.BeginTransaction(IsolationLevel.Snapshot, "CierreCaja")
@@ -47,6 +42,14 @@ Public Class CierreCaja
         cmd.Transaction = myTrans
 
         Try
+            ' The number is taken inside the transaction, and its lock holds back another
+            ' register's closing until the commit, so two closings never get the same number.
+            cmd.CommandText = "SELECT ISNULL(MAX(NUMCIERRE), 0) + 1 FROM CAJACIERRE WITH (UPDLOCK, HOLDLOCK)"
+            maximo = cmd.ExecuteScalar()
+            ' Numbering starts at 1 when the lookup yields 0.
+            If maximo = 0 Then
+                maximo = 1
+            End If
             'INSERTAMOS EL CIERRE
             sql = ""
             ' The opening date is the closing date of this register's latest closing for the

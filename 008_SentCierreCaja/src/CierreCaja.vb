@@ -44,18 +44,21 @@ Public Class CierreCaja
         cnn = New SqlConnection()
         cnn = Me.ser.Abrir
 
-        ' The number is taken before the transaction starts and is the same for the header and all
-        ' balance rows. A result of 0 becomes 1.
-        Dim numCierre As Long = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
-
-        If numCierre = 0 Then
-            numCierre = 1
-        End If
+        Dim numCierre As Long
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "CierreCaja")
 
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Try
+            ' The number is taken inside the transaction, and its lock holds back another
+            ' register's closing until the commit, so two closings never get the same number. It
+            ' is the same for the header and all balance rows. A result of 0 becomes 1.
+            cmd.CommandText = "SELECT ISNULL(MAX(NUMCIERRE), 0) + 1 FROM CAJACIERRE WITH (UPDLOCK, HOLDLOCK)"
+            numCierre = cmd.ExecuteScalar()
+
+            If numCierre = 0 Then
+                numCierre = 1
+            End If
             sql = ""
             ' The opening date is the date of this register's latest earlier closing, with the
             ' time dropped by style 103. It is read before the insert, so the new row is not
