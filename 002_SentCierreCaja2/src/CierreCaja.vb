@@ -137,6 +137,7 @@ Public Class CierreCaja
                 End While
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
             Finally
                 ' The reader must be closed before the collected inserts run, because the
                 ' connection cannot execute another command while a reader is open.

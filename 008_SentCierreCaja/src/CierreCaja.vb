@@ -138,6 +138,7 @@ Public Class CierreCaja
                 End While
             Catch ex As Exception
                 MsgBox(ex.ToString)
+                Throw
             Finally
                 dr.Close()
             End Try
