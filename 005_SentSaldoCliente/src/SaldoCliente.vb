@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Globalization
 ''' <summary>
 ''' cnn, cmd and dr are shared fields that every call overwrites. Each reader is returned with its
-''' connection still open, and the caller has to read and close it.
+''' connection still open, and the caller has to read and close it; closing it closes the connection.
 ''' </summary>
 Public Class SaldoCliente
     Private sql As String
@@ -47,7 +47,7 @@ Public Class SaldoCliente
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@EmpCodigo", EmpCodigo)
             cmd.Parameters.AddWithValue("@codcliente", codcliente)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
         End Try
@@ -74,7 +74,7 @@ Public Class SaldoCliente
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@EmpCodigo", EmpCodigo)
             cmd.Parameters.AddWithValue("@codcliente", codcliente)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
         End Try
@@ -128,7 +128,7 @@ Public Class SaldoCliente
             ' Nothing becomes an empty string, which SQL Server converts to 1900-01-01. Every
             ' dated cheque in state '0' then counts.
             cmd.Parameters.AddWithValue("@hastafecha", If(hastafecha, ""))
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -177,7 +177,7 @@ Public Class SaldoCliente
             cmd.Parameters.AddWithValue("@EmpCodigo", EmpCodigo)
             cmd.Parameters.AddWithValue("@codcliente", codcliente)
             cmd.Parameters.AddWithValue("@hastafecha", If(hastafecha, ""))
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
         End Try
