@@ -101,7 +101,7 @@ Public Class SaldoCliente
             "CL.LIMCREDITO AS LIMITECREDITO, (" & _
             "ISNULL((SELECT SUM(CASE P.CODMONEDA WHEN @codMoneda THEN P.SALDOPAGARE ELSE P.SALDOPAGARE * P.COTIZACION1 / @cotizacion END) AS SALDOPAGARE FROM PAGARE P WHERE P.CODCLIENTE = CL.CODCLIENTE), 0) + " & _
             "ISNULL((SELECT SUM((CR.IMPORTE*CR.COTIZACION1)-(CB.VUELTOMR*CB.COTIZACION1MR)) FROM CHEQUERECIBIDO CR, COBRANZAS CB " & _
-            "WHERE  CR.FECHAVCTO > @hastafecha AND CR.CODESTADO = (SELECT CODESTADO FROM ESTADOCHEQUE EC WHERE EC.CODEMPRESA = @EmpCodigo AND EC.NUMESTADO = '0') AND CR.CODCOBRANZA = CB.CODCOBRANZA AND CB.CODCLIENTE = CL.CODCLIENTE AND CB.CODFORCOBRO = 2),0) + " & _
+            "WHERE  CR.FECHAVCTO > CONVERT(DATETIME,@hastafecha,103) AND CR.CODESTADO = (SELECT CODESTADO FROM ESTADOCHEQUE EC WHERE EC.CODEMPRESA = @EmpCodigo AND EC.NUMESTADO = '0') AND CR.CODCOBRANZA = CB.CODCOBRANZA AND CB.CODCLIENTE = CL.CODCLIENTE AND CB.CODFORCOBRO = 2),0) + " & _
             "ISNULL((SELECT SUM((CR.IMPORTE*CR.COTIZACION1)-(CB.VUELTOMR*CB.COTIZACION1MR)) FROM CHEQUERECIBIDO CR, COBRANZAS CB " & _
             "WHERE CR.CODESTADO = (SELECT CODESTADO FROM ESTADOCHEQUE EC WHERE EC.CODEMPRESA = @EmpCodigo AND EC.NUMESTADO = '1') AND CR.CODCOBRANZA = CB.CODCOBRANZA AND CB.CODCLIENTE = CL.CODCLIENTE AND CB.CODFORCOBRO = 2),0) + " & _
             "ISNULL((SELECT SUM((CR.IMPORTE*CR.COTIZACION1)-(CB.VUELTOMR*CB.COTIZACION1MR)) FROM CHEQUERECIBIDO CR, COBRANZAS CB " & _
@@ -142,9 +142,9 @@ Public Class SaldoCliente
         cnn = ser.Abrir
         sql = ""
         ' SALDOCLIENTE covers invoices only, at each sale's own rate. Cheques are totalled
-        ' separately in SALDOCHEQUE, which also adds cash-desk cheques. Those cash-desk cheques
-        ' read @hastafecha as dd/mm/yyyy (style 103), while the other comparisons use the server's
-        ' implicit conversion. The 'CHE' lookup has to return a single row. With no open notes or
+        ' separately in SALDOCHEQUE, which also adds cash-desk cheques. Those and the state '0'
+        ' cheques both read @hastafecha as dd/mm/yyyy (style 103), whatever the server's date
+        ' settings. The 'CHE' lookup has to return a single row. With no open notes or
         ' instalments, MIN gives NULL, and ISNULL with '' turns that into 1900-01-01. COUNT never
         ' returns NULL, so the counts come back as 0.
         sql = "SELECT CL.CODCLIENTE AS CODCLIENTE , " & _
@@ -154,7 +154,7 @@ Public Class SaldoCliente
             "CL.LIMCREDITO AS LIMITECREDITO, " & _
             "ISNULL((SELECT SUM(FC.SALDOCUOTA * V.COTIZACION1) AS SALDOFACTURA FROM FACTURACOBRAR FC, VENTAS V WHERE FC.CODVENTA = V.CODVENTA AND V.CODCLIENTE = CL.CODCLIENTE), 0) AS SALDOCLIENTE, " & _
             "(ISNULL((SELECT SUM((CR.IMPORTE*CR.COTIZACION1)) FROM CHEQUERECIBIDO CR, COBRANZAS CB " & _
-            "WHERE  CR.FECHAVCTO > @hastafecha AND CR.CODESTADO = (SELECT CODESTADO FROM ESTADOCHEQUE EC WHERE EC.CODEMPRESA = @EmpCodigo" & _
+            "WHERE  CR.FECHAVCTO > CONVERT(DATETIME,@hastafecha,103) AND CR.CODESTADO = (SELECT CODESTADO FROM ESTADOCHEQUE EC WHERE EC.CODEMPRESA = @EmpCodigo" & _
             " AND EC.NUMESTADO = '0') AND CR.CODCOBRANZA = CB.CODCOBRANZA AND CB.CODCLIENTE = CL.CODCLIENTE AND CB.CODFORCOBRO = (SELECT CODFORCOBRO FROM TIPOFORMACOBRO WHERE NUMFORCOBRO='CHE')),0) + " & _
             "ISNULL((SELECT SUM((CR.IMPORTE*CR.COTIZACION1)) FROM CHEQUERECIBIDO CR, COBRANZAS CB " & _
             "WHERE CR.CODESTADO = (SELECT CODESTADO FROM ESTADOCHEQUE EC WHERE EC.CODEMPRESA = @EmpCodigo" & _
