@@ -132,6 +132,8 @@ Public Class SaldoCliente
 
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            dr = Nothing
         Finally
         End Try
 
