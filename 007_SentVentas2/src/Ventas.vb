@@ -659,7 +659,9 @@ Public Class Ventas
 
             sql = ""
             If tipo = 0 Then
-                sql = "UPDATE VENTAS SET FECHAVENTA = '" & fechanueva & "' WHERE CODVENTA = " & cod_venta & " "
+                sql = "UPDATE VENTAS SET FECHAVENTA = @FECHANUEVA WHERE CODVENTA = " & cod_venta & " "
+                cmd.Parameters.Clear()
+                cmd.Parameters.AddWithValue("@FECHANUEVA", If(fechanueva, ""))
             ElseIf tipo = 1 Then
                 sql = "UPDATE VENTAS SET CODVENDEDOR = " & vendedornuevo & " WHERE CODVENTA = " & cod_venta & " "
             End If
