@@ -104,15 +104,15 @@ Public Class Ventas
             cmd.Parameters.AddWithValue("@CODIGOIP", If(codigo_ip, ""))
             cmd.Parameters.AddWithValue("@NROTIMBRADO", If(nrotimbrado, ""))
             cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
-            cmd.Parameters.AddWithValue("@PORCENDESCUENTO", ValorNumerico(porcendescuento))
+            cmd.Parameters.AddWithValue("@PORCENDESCUENTO", ValorNumerico(porcendescuento.Replace(".", "").Replace(",", ".")))
             cmd.Parameters.AddWithValue("@TIPOVENTA", ValorNumerico(tipoVenta))
-            cmd.Parameters.AddWithValue("@COTIZACION1", ValorNumerico(cotizacion1))
-            cmd.Parameters.AddWithValue("@COTIZACION2", ValorNumerico(cotizacion2))
+            cmd.Parameters.AddWithValue("@COTIZACION1", ValorNumerico(cotizacion1.Replace(".", "").Replace(",", ".")))
+            cmd.Parameters.AddWithValue("@COTIZACION2", ValorNumerico(cotizacion2.Replace(".", "").Replace(",", ".")))
             cmd.Parameters.AddWithValue("@MODALIDAD", If(modalidad, ""))
-            cmd.Parameters.AddWithValue("@TOTALEXENTA", ValorNumerico(total_exenta))
-            cmd.Parameters.AddWithValue("@TOTALGRAVADA", ValorNumerico(total_gravada))
-            cmd.Parameters.AddWithValue("@TOTALIVA", ValorNumerico(total_iva))
-            cmd.Parameters.AddWithValue("@TOTALDESCUENTO", ValorNumerico(total_descuento))
+            cmd.Parameters.AddWithValue("@TOTALEXENTA", ValorNumerico(total_exenta.Replace(".", "").Replace(",", ".")))
+            cmd.Parameters.AddWithValue("@TOTALGRAVADA", ValorNumerico(total_gravada.Replace(".", "").Replace(",", ".")))
+            cmd.Parameters.AddWithValue("@TOTALIVA", ValorNumerico(total_iva.Replace(".", "").Replace(",", ".")))
+            cmd.Parameters.AddWithValue("@TOTALDESCUENTO", ValorNumerico(total_descuento.Replace(".", "").Replace(",", ".")))
             cmd.Parameters.AddWithValue("@DIRENVIO", If(DirEnvio, ""))
             dr = cmd.ExecuteReader
             If dr.HasRows Then
@@ -261,8 +261,8 @@ Public Class Ventas
                           "SELECT @CODIGO AS CODIGO "
                 cmd.CommandText = sql
                 cmd.Parameters.Clear()
-                cmd.Parameters.AddWithValue("@COTIZACION1", ValorNumerico(cotizacion1))
-                cmd.Parameters.AddWithValue("@COTIZACION2", ValorNumerico(cotizacion2))
+                cmd.Parameters.AddWithValue("@COTIZACION1", ValorNumerico(cotizacion1.Replace(".", "").Replace(",", ".")))
+                cmd.Parameters.AddWithValue("@COTIZACION2", ValorNumerico(cotizacion2.Replace(".", "").Replace(",", ".")))
                 cmd.Parameters.AddWithValue("@VUELTO", ValorNumerico(vuelto))
                 cmd.Parameters.AddWithValue("@FECHAVENTA", fechaVenta)
                 dr = cmd.ExecuteReader

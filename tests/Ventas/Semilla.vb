@@ -55,7 +55,7 @@ Friend NotInheritable Class Semilla
 
     ''' <summary>Seeds, then sells 2 x ARROZ at 5.000 and 3 x AZUCAR at 4.000 (22.000) with budget 7. A cash sale ("0") is paid
     ''' 10.000 cash, 5.000 cheque, 4.000 card and 3.000 credit note; a credit sale ("1") has two instalments of 11.000.</summary>
-    Public Shared Function Venta(Optional ByVal modalidad As String = "0") As Long
+    Public Shared Function Venta(Optional ByVal modalidad As String = "0", Optional ByVal gravada As String = "22000") As Long
         Sembrar()
         Dim detalles As DataTable = Tabla("CodProducto,CodMonedaProducto,Cantidad,PrecioVentaBruto,PrecioVentaNeto,PrecioVentaLista,CostoPromedio,UltimoCosto,PorIva,PorDesc,COMISION",
             {1, 1, "2,00", "5.000,00", "5.000,00", "5.000,00", "3.500,00", "4.000,00", "10,00", "0,00", "1,50"},
@@ -65,7 +65,7 @@ Friend NotInheritable Class Semilla
             {1, 1, 1, "1,00", "1,00", "10.000,00"}, {2, 2, 1, "1,00", "1,00", "5.000,00"}, {3, 3, 1, "1,00", "1,00", "4.000,00"}, {4, 4, 1, "1,00", "1,00", "3.000,00"})
         formas.PrimaryKey = {formas.Columns(0)}
         Dim cheques As DataTable = Tabla("linea,CODBANCO,NUMERO,CODESTADO,VENCIMIENTO,LIBRADOR", {2, 1, "445566", 1, #4/30/2024#, "PEREZ JUAN"})
-        Return New SentVentas2.Ventas().Insertar(1, 1, 1, 1, "001", 1, 1, "", "", Fecha, "1", "1", "0", "22000", "2000", "0", "0", 1, 0, "0", detalles, cuotas, modalidad, "ASUNCION", "002", 1, "0,00",
+        Return New SentVentas2.Ventas().Insertar(1, 1, 1, 1, "001", 1, 1, "", "", Fecha, "1", "1", "0", gravada, "2000", "0", "0", 1, 0, "0", detalles, cuotas, modalidad, "ASUNCION", "002", 1, "0,00",
             formas, cheques, Tabla("linea,CODTARJETA,NUMERO", {3, 1, "4111"}), Tabla("linea,NUMERO", {4, "NC-0009"}), Tabla("CODPRESUPUESTOVENTA", {7}), 1, 1, "12345678")
     End Function
 

@@ -56,6 +56,13 @@ Public Class VentasPrueba
     End Sub
 
     <Fact>
+    Public Sub InsertarLeeLosTotalesConPuntoDeMiles()
+        Dim cod As Long = Semilla.Venta(gravada:="22.000")
+
+        Assert.Equal(22000D, N("SELECT TOTALGRAVADA FROM VENTAS WHERE CODVENTA = " & cod))
+    End Sub
+
+    <Fact>
     Public Sub EliminarBorraLaVentaYSuCaja()
         Dim cod As Long = Semilla.Venta()
 
