@@ -66,7 +66,7 @@ Public Class Ventas
         Dim total As New Decimal(0)
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadUncommitted, "insertarventas")
         cmd.Connection = sqlc
-        cmd.CommandTimeout = 5 * 60000
+        cmd.CommandTimeout = 5 * 60
         cmd.Transaction = myTrans
         Try
             sql = ""
@@ -1006,7 +1006,7 @@ Public Class Ventas
         Catch ex As Exception
             ProductoSucursal = 0
         Finally
-            dr.Close()
+            If Not dr Is Nothing Then dr.Close()
             ser.Cerrar(sqlc)
         End Try
         Return ProductoSucursal
@@ -1025,10 +1025,10 @@ Public Class Ventas
             da = New SqlClient.SqlDataAdapter(sql, sqlc)
             ds = New DataSet
             da.Fill(ds)
-            ser.Cerrar(sqlc)
             Return ds
         Catch ex As Exception
         Finally
+            ser.Cerrar(sqlc)
         End Try
     End Function
     Public Function Productos_Datos(ByVal codigo_de_producto As Long, ByVal codigo_empresa As Long, ByVal codigo_sucursal As Long, ByVal codigo_tipolista As Long, ByVal codigo_moneda As Long) As DataSet
@@ -1075,8 +1075,11 @@ Public Class Ventas
         "WHERE P.CODPRODUCTO = " & codigo_de_producto & " AND P.CODEMPRESA = " & codigo_empresa & ""
         da = New SqlDataAdapter(sql, sqlc)
         ds = New DataSet
-        da.Fill(ds)
-        ser.Cerrar(sqlc)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(sqlc)
+        End Try
         Return ds
     End Function
 
@@ -1151,7 +1154,7 @@ Public Class Ventas
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadUncommitted, "Comisionventas")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-        b = Date.Parse(Now, formato)
+        b = Date.Parse(Now.ToString(formato), formato)
         strFecha = b
         Try
             Dim comision As String
@@ -1204,6 +1207,7 @@ Public Class Ventas
             dr = cmd.ExecuteReader
             Return dr
         Catch ex As Exception
+            ser.Cerrar(sqlc)
         Finally
 
         End Try
