@@ -44,8 +44,7 @@ Public Class CierreCaja
         Try
             ' The number is taken inside the transaction, and its lock holds back another
             ' register's closing until the commit, so two closings never get the same number.
-            cmd.CommandText = "SELECT ISNULL(MAX(NUMCIERRE), 0) + 1 FROM CAJACIERRE WITH (UPDLOCK, HOLDLOCK)"
-            maximo = cmd.ExecuteScalar()
+            maximo = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn, myTrans)
             ' Numbering starts at 1 when the lookup yields 0.
             If maximo = 0 Then
                 maximo = 1

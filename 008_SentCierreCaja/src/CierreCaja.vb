@@ -53,8 +53,7 @@ Public Class CierreCaja
             ' The number is taken inside the transaction, and its lock holds back another
             ' register's closing until the commit, so two closings never get the same number. It
             ' is the same for the header and all balance rows. A result of 0 becomes 1.
-            cmd.CommandText = "SELECT ISNULL(MAX(NUMCIERRE), 0) + 1 FROM CAJACIERRE WITH (UPDLOCK, HOLDLOCK)"
-            numCierre = cmd.ExecuteScalar()
+            numCierre = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn, myTrans)
 
             If numCierre = 0 Then
                 numCierre = 1

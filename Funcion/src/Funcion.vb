@@ -6,9 +6,13 @@ Public Class Funcion
 
     Private ser As New BD.ABD
 
-    ''' <summary>The highest value of campo in tabla plus one (1 for an empty table), read through the connection given.</summary>
-    Public Function MaximoMas1(ByVal campo As String, ByVal tabla As String, ByVal conexion As SqlConnection) As Long
-        Using cmd As New SqlCommand("SELECT ISNULL(MAX(" & campo & "), 0) + 1 FROM " & tabla, conexion)
+    ''' <summary>
+    ''' The highest value of campo in tabla plus one (1 for an empty table), read through the connection
+    ''' given and inside the caller's transaction when one is given. The read locks the table's range
+    ''' until that transaction ends, so two callers never get the same number.
+    ''' </summary>
+    Public Function MaximoMas1(ByVal campo As String, ByVal tabla As String, ByVal conexion As SqlConnection, Optional ByVal transaccion As SqlTransaction = Nothing) As Long
+        Using cmd As New SqlCommand("SELECT ISNULL(MAX(" & campo & "), 0) + 1 FROM " & tabla & " WITH (UPDLOCK, HOLDLOCK)", conexion, transaccion)
             Return CLng(cmd.ExecuteScalar())
         End Using
     End Function
