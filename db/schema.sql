@@ -1,4 +1,4 @@
--- Database schema: every table and column that the data layer (parts 001-009) reads or writes,
+-- Database schema: every table and column that the data layer's parts read or write,
 -- except the two audit tables, which follow at the end of this script. The SQL Server stand-in
 -- creates its in-memory tables from this script for the tests and the example; on a real server
 -- it creates an empty database of the same shape.
@@ -7,7 +7,7 @@
 -- coefficient NUMERIC(18,4); prices and costs NUMERIC(18,5) (the code rounds them to 5 places);
 -- dates DATETIME; numbers shown to users, names and descriptions VARCHAR.
 
--- 002's cash closing opens a snapshot transaction, which the database must allow.
+-- SentCierreCaja2's cash closing opens a snapshot transaction, which the database must allow.
 ALTER DATABASE CURRENT SET ALLOW_SNAPSHOT_ISOLATION ON;
 
 CREATE TABLE AUTORIZACION (IP VARCHAR(15) NULL, USUDESCUENTO NUMERIC(18) NULL, USUAUT NUMERIC(18) NULL, TOTALDESCUENTO NUMERIC(18,2) NULL);
