@@ -41,7 +41,6 @@ Public Class CierreCaja
                                   ByVal fechaCierre As String, ByVal dtSaldo As DataTable, ByVal codsucursal As Long) As Boolean
 
         Dim cmd As New SqlCommand()
-        cnn = New SqlConnection()
         cnn = Me.ser.Abrir
 
         Dim numCierre As Long
@@ -187,7 +186,6 @@ Public Class CierreCaja
           " WHERE CC.NUMCAJA = " & numCaja & " AND CC.CODEMPRESA = " & codEmpresa & " )) "
         Dim dr As SqlDataReader
         Try
-            cnn = New SqlConnection
             cnn = ser.Abrir
             cmd.Connection = Me.cnn
             cmd.CommandText = sql
@@ -227,7 +225,6 @@ Public Class CierreCaja
           "ISNULL(CONVERT(VARCHAR(10), C.FECHAMOVIMIENTO, 103), '') AS FECHA FROM MONEDA M, COTIZACION C WHERE(M.CODMONEDA = C.CODMONEDA) AND M.CODEMPRESA = " & codigo_empresa & " AND C.FECHAMOVIMIENTO = (SELECT MAX(CO.FECHAMOVIMIENTO) FROM COTIZACION CO WHERE CO.CODMONEDA = M.CODMONEDA)"
 
         Try
-            cnn = New SqlConnection
             cnn = ser.Abrir
             cmd.Connection = Me.cnn
             cmd.CommandText = sql
@@ -260,7 +257,6 @@ Public Class CierreCaja
           "WHERE C.CODINGRESO IS NULL AND CO.CODEMPRESA = " & codEmpresa & " AND CO.FECHAPROCESO = CAST(@FECHA AS DATETIME) "
         Dim dr As SqlDataReader
         Try
-            cnn = New SqlConnection
             cnn = ser.Abrir
             cmd.Connection = Me.cnn
             cmd.CommandText = sql
@@ -293,7 +289,6 @@ Public Class CierreCaja
           "AND V.ESTADO = 0"
         Dim dr As SqlDataReader
         Try
-            cnn = New SqlConnection
             cnn = ser.Abrir
             cmd.Connection = Me.cnn
             cmd.CommandText = sql

@@ -32,7 +32,6 @@ Public Class CierreCaja
                                    ByVal codEmpresa As Long, ByVal fechaCierre As String, ByVal dtSaldo As DataTable) As Boolean
         Dim cmd As New SqlClient.SqlCommand
         Dim maximo As Long
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir()
 
         ' The rollback below uses this same transaction name. Snapshot isolation requires the
@@ -184,7 +183,6 @@ Public Class CierreCaja
                 " AND ( CAST(@FECHACIERRE AS DATETIME) " & forma & " (SELECT MAX(CC.FECCIERRE) FROM CAJACIERRE CC " & _
                 " WHERE CC.NUMCAJA = " & numCaja & "  /*AND CC.CODTURNO = " & CodTurno & "*/ AND CC.CODEMPRESA = " & codEmpresa & " )) "
         Try
-            cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql
@@ -210,7 +208,6 @@ Public Class CierreCaja
     Public Function RecorrerCotizacion(ByVal codigo_empresa As Integer) As SqlDataReader
         Dim cmd As New SqlClient.SqlCommand
         Dim rdr As SqlDataReader
-        Dim ua As String
         sql = ""
         ' Lists each currency's rates from its latest movement date. Missing factors become 0 and
         ' the date is formatted as dd/mm/yyyy.
@@ -220,7 +217,6 @@ Public Class CierreCaja
         "AND M.CODEMPRESA = " & codigo_empresa & " " & _
         "AND C.FECHAMOVIMIENTO = (SELECT MAX(CO.FECHAMOVIMIENTO) FROM COTIZACION CO WHERE CO.CODMONEDA = M.CODMONEDA)"
         Try
-            cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir()
             cmd.Connection = cnn
             cmd.CommandText = sql

@@ -232,9 +232,7 @@ Public Class IVA
 
     '----------------------------Nueva Conexión Procedimientos-------------------------------------------
     Public Function DsRecorrerDescripcionVenta(ByVal codigo_de_busqueda As Long, ByVal cod_empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         ' Unlike DsRecorrerDescripcion, a missing account here gives code 0 but DBNull for its
         ' number and description, because RTRIM of NULL is NULL. A new DataSet is built on each

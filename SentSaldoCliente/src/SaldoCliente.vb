@@ -29,7 +29,6 @@ Public Class SaldoCliente
     ''' 1 and CODPAGARE always 0 here.
     ''' </summary>
     Public Function SaldoFactura(ByVal codcliente As Long, ByVal EmpCodigo As Long) As SqlDataReader
-        ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
         sql = "SELECT TC.NUMTIPOCOMPRO AS TIPO, " & _
@@ -58,7 +57,6 @@ Public Class SaldoCliente
     ''' instalments repeats with the same SALDO.
     ''' </summary>
     Public Function SaldoPagare(ByVal codcliente As Long, ByVal EmpCodigo As Long) As SqlDataReader
-        ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
         sql = "SELECT P.CODPAGARE, RTRIM(P.NUMPAGARE) AS NUMPAGARE, " & _
@@ -83,7 +81,6 @@ Public Class SaldoCliente
 
     Public Function SaldoCliente(ByVal codcliente As Long, ByVal EmpCodigo As Long, ByVal codMoneda As Long, ByVal cotizacion As String, ByVal hastafecha As String) As SqlDataReader
         Dim valorCotizacion As Decimal
-        ser = New BD.ABD
         cnn = ser.Abrir
         ' Turns "6.950,50" into "6950.50" so it parses with the invariant culture. Any dot is
         ' taken as a thousands separator and dropped.
@@ -140,7 +137,6 @@ Public Class SaldoCliente
         Return dr
     End Function
     Public Function SaldoCliente2(ByVal codcliente As Long, ByVal EmpCodigo As Long, ByVal hastafecha As String) As SqlDataReader
-        ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
         ' SALDOCLIENTE covers invoices only, at each sale's own rate. Cheques are totalled

@@ -30,7 +30,6 @@ Public Class TipoListaPrecio
         ' A currency code of zero means no currency. It goes into the SQL text as the literal NULL
         ' instead of a number.
         If codmoneda = 0 Then
-            mcodmoneda = codmoneda.ToString
             mcodmoneda = "NULL"
         Else
             mcodmoneda = CStr(codmoneda)
@@ -38,7 +37,6 @@ Public Class TipoListaPrecio
 
         ' A base-list code of zero likewise becomes NULL, so the list has no base list.
         If codlistabase = 0 Then
-            mcodbase1 = codlistabase.ToString
             mcodbase1 = "NULL"
         Else
             mcodbase1 = CStr(codlistabase)
@@ -112,14 +110,12 @@ Public Class TipoListaPrecio
         Dim mcodbase As String, mcodmoneda As String
 
         If codmoneda = 0 Then
-            mcodmoneda = codmoneda.ToString
             mcodmoneda = "NULL"
         Else
             mcodmoneda = CStr(codmoneda)
         End If
 
         If codlistabase = 0 Then
-            mcodbase = codlistabase.ToString
             mcodbase = "NULL"
         Else
             mcodbase = CStr(codlistabase)

@@ -1016,7 +1016,6 @@ Public Class Ventas
     Public Function Existencia_total_Producto(ByVal codigo_de_producto As Long, ByVal codigo_empresa As Long) As DataSet
 
         ser.Abrir(sqlc)
-        da = New SqlDataAdapter
         sql = ""
         sql = "SELECT RTRIM(S.NUMSUCURSAL) AS NUMSUCURSAL, S.DESSUCURSAL, ISNULL(PS.CANTIDAD,0) AS CANTIDAD, ISNULL(PS.UBICACION,'') AS UBICACION FROM PRODUCTOSUCURSAL PS, SUCURSAL S " & _
         "WHERE PS.CODSUCURSAL = S.CODSUCURSAL " & _
@@ -1032,7 +1031,6 @@ Public Class Ventas
         End Try
     End Function
     Public Function Productos_Datos(ByVal codigo_de_producto As Long, ByVal codigo_empresa As Long, ByVal codigo_sucursal As Long, ByVal codigo_tipolista As Long, ByVal codigo_moneda As Long) As DataSet
-        da = New SqlDataAdapter
         ser.Abrir(sqlc)
         sql = ""
         sql = "DECLARE @EMPRE NUMERIC(9), @SUCU NUMERIC(9), @TIPOLI NUMERIC(9), @MONEDAVENTA NUMERIC(9) " & _
@@ -1085,7 +1083,6 @@ Public Class Ventas
 
     Public Function Producto_Precio(ByVal codigo_de_producto As Long, ByVal codigo_empresa As Long, ByVal codigo_sucursal As Long) As DataSet
         ser.Abrir(sqlc)
-        da = New SqlDataAdapter
         sql = ""
         sql = "DECLARE @empre numeric(9), @sucu numeric(9) " & _
         "set @empre = " & codigo_empresa & " " & _
@@ -1193,7 +1190,6 @@ Public Class Ventas
         End Try
     End Function
     Public Function BuscarConfiguracion(ByVal Codigo_Empresa As Long) As SqlDataReader
-        ser = New BD.ABD
         ser.Abrir(sqlc)
         sql = ""
         sql = "SELECT V.CODCONFIG, V.CODEMPRESA, isnull(V.VENCIMIENTOFACTURA, 0) as VENCIMIENTOFACTURA, " & _
