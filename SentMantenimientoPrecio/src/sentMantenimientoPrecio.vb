@@ -66,12 +66,6 @@ Public Class sentMantenimientoPrecio
         If CodListabase = "0" Then
             CodListabase = "NULL"
         End If
-        If porcentaje = "0" Then
-            porcentaje = "0"
-        End If
-        If redondeo = "0" Then
-            redondeo = "0"
-        End If
 
         ser.Abrir(sqlc)
         ' The transaction name must match the name passed to Rollback below.
@@ -100,8 +94,8 @@ Public Class sentMantenimientoPrecio
 
             Dim PrecioVentabase As Decimal = Decimal.Zero
             Dim PrecioVentaCalculo As String = ""
-            Dim cod_lista_base As String = ""
-            Dim precioventaExistente As String = ""
+            Dim porcentaje_dependiente As String = ""
+            Dim precioventadependiente As String = ""
             Dim dtdependiente As DataTable = New DataTable
             Dim dtdependiente2 As DataTable = New DataTable
 
@@ -113,26 +107,26 @@ Public Class sentMantenimientoPrecio
 
                 ''existe?
                 PrecioVentabase = VerificaExistencia(dtdependiente.Rows(i)("CODLISTA"), CodMoneda, Codigo_Sucursal, CodProducto, Codigo_Empresa)
-                cod_lista_base = dtdependiente.Rows(i)("PORCENTAJE")
+                porcentaje_dependiente = dtdependiente.Rows(i)("PORCENTAJE")
                 ' The dependent price is the base plus its percentage, rounded to 5 decimals. For
                 ' example, 100 with 10 gives 110. CDec parses with the current culture, so
                 ' PrecioVenta is read in its original comma-decimal form.
-                PrecioVentaCalculo = Math.Round(CDec(PrecioVenta) + ((CDec(PrecioVenta) * CDec(cod_lista_base)) / 100), 5)
+                PrecioVentaCalculo = Math.Round(CDec(PrecioVenta) + ((CDec(PrecioVenta) * CDec(porcentaje_dependiente)) / 100), 5)
                 ' The culture-formatted value is kept because the second level parses it again
                 ' with CDec.
-                precioventaExistente = PrecioVentaCalculo
+                precioventadependiente = PrecioVentaCalculo
                 ' The text comes from a Decimal in the current culture. These replaces assume that
                 ' culture writes a decimal comma and no group separator, for example "110,5"
                 ' becomes "110.5".
                 PrecioVentaCalculo = PrecioVentaCalculo.Replace(".", "")
                 PrecioVentaCalculo = PrecioVentaCalculo.Replace(",", ".")
-                cod_lista_base = cod_lista_base.Replace(".", "")
-                cod_lista_base = cod_lista_base.Replace(",", ".")
+                porcentaje_dependiente = porcentaje_dependiente.Replace(".", "")
+                porcentaje_dependiente = porcentaje_dependiente.Replace(",", ".")
 
                 ' A price of zero, or a NULL read as zero, counts as no row, so an INSERT is
                 ' appended instead of an UPDATE.
                 If PrecioVentabase > 0 Then
-                    sql += "UPDATE PRECIO SET PRECIOVENTA = " & PrecioVentaCalculo & ",  ESTADO= 0, CODPRIORIDAD = " & CodPrioridad & ", CODTIPOCLIENTE = 1,  CODLISTABASE = " & CodLista & ", PORCENTAJE = " & cod_lista_base & ",  REDONDEO = " & dtdependiente.Rows(i)("REDONDEO") & "  WHERE CODEMPRESA = " & Codigo_Empresa & " AND CODSUCURSAL = " & Codigo_Sucursal & "  AND CODPRODUCTO = " & CodProducto & " AND CODLISTA = " & dtdependiente.Rows(i)("CODLISTA") & "  AND CODMONEDA = " & CodMoneda & " " & vbCrLf
+                    sql += "UPDATE PRECIO SET PRECIOVENTA = " & PrecioVentaCalculo & ",  ESTADO= 0, CODPRIORIDAD = " & CodPrioridad & ", CODTIPOCLIENTE = 1,  CODLISTABASE = " & CodLista & ", PORCENTAJE = " & porcentaje_dependiente & ",  REDONDEO = " & dtdependiente.Rows(i)("REDONDEO") & "  WHERE CODEMPRESA = " & Codigo_Empresa & " AND CODSUCURSAL = " & Codigo_Sucursal & "  AND CODPRODUCTO = " & CodProducto & " AND CODLISTA = " & dtdependiente.Rows(i)("CODLISTA") & "  AND CODMONEDA = " & CodMoneda & " " & vbCrLf
 
                 Else
 
@@ -141,7 +135,7 @@ Public Class sentMantenimientoPrecio
                     " CODMONEDA,CODEMPRESA, PRECIOVENTA,CODPRIORIDAD,CODLISTABASE,PORCENTAJE,REDONDEO, " & _
                     " CODUSUARIO, FECGRA,ESTADO) " & vbCrLf & _
                     " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente.Rows(i)("CODLISTA") & ", 1, " & CodMoneda & ",  " & _
-                    Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & CodLista & ", " & cod_lista_base & ",  " & _
+                    Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & CodLista & ", " & porcentaje_dependiente & ",  " & _
                     dtdependiente.Rows(i)("REDONDEO") & ", " & Codigo_Usuario & ", GETDATE(), 0 )" & vbCrLf
 
                 End If
@@ -154,26 +148,25 @@ Public Class sentMantenimientoPrecio
 
                     ' The second level is computed from the first-level result, not from the input
                     ' price. For example, 100 at +10% gives 110, and 110 at +5% gives 115.5.
-                    Dim precioventadependiente As String = precioventaExistente
 
                     For ii As Integer = 0 To dtdependiente2.Rows.Count - 1
 
                         PrecioVentabase = Decimal.Zero
                         PrecioVentaCalculo = ""
-                        cod_lista_base = ""
+                        porcentaje_dependiente = ""
 
                         'existe?
                         PrecioVentabase = VerificaExistencia(dtdependiente2.Rows(ii)("CODLISTA"), CodMoneda, Codigo_Sucursal, CodProducto, Codigo_Empresa)
-                        cod_lista_base = dtdependiente2.Rows(ii)("PORCENTAJE")
-                        PrecioVentaCalculo = Math.Round(CDec(precioventadependiente) + ((CDec(precioventadependiente) * CDec(cod_lista_base)) / 100), 5)
+                        porcentaje_dependiente = dtdependiente2.Rows(ii)("PORCENTAJE")
+                        PrecioVentaCalculo = Math.Round(CDec(precioventadependiente) + ((CDec(precioventadependiente) * CDec(porcentaje_dependiente)) / 100), 5)
                         PrecioVentaCalculo = PrecioVentaCalculo.Replace(".", "")
                         PrecioVentaCalculo = PrecioVentaCalculo.Replace(",", ".")
-                        cod_lista_base = cod_lista_base.Replace(".", "")
-                        cod_lista_base = cod_lista_base.Replace(",", ".")
+                        porcentaje_dependiente = porcentaje_dependiente.Replace(".", "")
+                        porcentaje_dependiente = porcentaje_dependiente.Replace(",", ".")
 
                         If PrecioVentabase > 0 Then
                             ' The second-level row records the first-level list as its base list.
-                            sql += "UPDATE PRECIO SET PRECIOVENTA = " & PrecioVentaCalculo & ",  ESTADO= 0, CODPRIORIDAD = " & CodPrioridad & ", CODTIPOCLIENTE = 1,  CODLISTABASE = " & dtdependiente.Rows(i)("CODLISTA") & ", PORCENTAJE = " & cod_lista_base & ",  REDONDEO = " & dtdependiente2.Rows(ii)("REDONDEO") & "  WHERE CODEMPRESA = " & Codigo_Empresa & " AND CODSUCURSAL = " & Codigo_Sucursal & "  AND CODPRODUCTO = " & CodProducto & " AND CODLISTA = " & dtdependiente2.Rows(ii)("CODLISTA") & "  AND CODMONEDA = " & CodMoneda & " " & vbCrLf
+                            sql += "UPDATE PRECIO SET PRECIOVENTA = " & PrecioVentaCalculo & ",  ESTADO= 0, CODPRIORIDAD = " & CodPrioridad & ", CODTIPOCLIENTE = 1,  CODLISTABASE = " & dtdependiente.Rows(i)("CODLISTA") & ", PORCENTAJE = " & porcentaje_dependiente & ",  REDONDEO = " & dtdependiente2.Rows(ii)("REDONDEO") & "  WHERE CODEMPRESA = " & Codigo_Empresa & " AND CODSUCURSAL = " & Codigo_Sucursal & "  AND CODPRODUCTO = " & CodProducto & " AND CODLISTA = " & dtdependiente2.Rows(ii)("CODLISTA") & "  AND CODMONEDA = " & CodMoneda & " " & vbCrLf
 
                         Else
                             'no existe
@@ -181,7 +174,7 @@ Public Class sentMantenimientoPrecio
                             " CODMONEDA,CODEMPRESA, PRECIOVENTA,CODPRIORIDAD,CODLISTABASE,PORCENTAJE,REDONDEO, " & _
                             " CODUSUARIO, FECGRA,ESTADO) " & vbCrLf & _
                             " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente2.Rows(ii)("CODLISTA") & ", 1, " & CodMoneda & ",  " & _
-                            Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & dtdependiente.Rows(i)("CODLISTA") & ", " & cod_lista_base & ",  " & _
+                            Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & dtdependiente.Rows(i)("CODLISTA") & ", " & porcentaje_dependiente & ",  " & _
                             dtdependiente2.Rows(ii)("REDONDEO") & ", " & Codigo_Usuario & ", GETDATE(), 0 )" & vbCrLf
                         End If
 
@@ -242,12 +235,6 @@ Public Class sentMantenimientoPrecio
 
         If CodListabase = "0" Then
             CodListabase = "NULL"
-        End If
-        If porcentaje = "0" Then
-            porcentaje = "0"
-        End If
-        If redondeo = "0" Then
-            redondeo = "0"
         End If
 
         ser.Abrir(sqlc)
@@ -428,8 +415,8 @@ Public Class sentMantenimientoPrecio
 
             Dim PrecioVentabase As Decimal = Decimal.Zero
             Dim PrecioVentaCalculo As String = ""
-            Dim cod_lista_base As String = ""
-            Dim precioventaExistente As String = ""
+            Dim porcentaje_dependiente As String = ""
+            Dim precioventadependiente As String = ""
             Dim dtdependiente As DataTable = New DataTable
             Dim dtdependiente2 As DataTable = New DataTable
 
@@ -439,19 +426,19 @@ Public Class sentMantenimientoPrecio
 
                 ''existe?
                 PrecioVentabase = VerificaExistencia(dtdependiente.Rows(i)("CODLISTA"), CodMoneda, Codigo_Sucursal, CodProducto, Codigo_Empresa)
-                cod_lista_base = dtdependiente.Rows(i)("PORCENTAJE")
+                porcentaje_dependiente = dtdependiente.Rows(i)("PORCENTAJE")
                 ' The dependent price is PrecioVenta plus the list percentage, rounded to 5
                 ' decimals. For example, 200 at -5 gives 190.
-                PrecioVentaCalculo = Math.Round(CDec(PrecioVenta) + ((CDec(PrecioVenta) * CDec(cod_lista_base)) / 100), 5)
+                PrecioVentaCalculo = Math.Round(CDec(PrecioVenta) + ((CDec(PrecioVenta) * CDec(porcentaje_dependiente)) / 100), 5)
                 ' Kept in culture format because CDec parses it again for the second level.
-                precioventaExistente = PrecioVentaCalculo
+                precioventadependiente = PrecioVentaCalculo
                 PrecioVentaCalculo = PrecioVentaCalculo.Replace(".", "")
                 PrecioVentaCalculo = PrecioVentaCalculo.Replace(",", ".")
-                cod_lista_base = cod_lista_base.Replace(".", "")
-                cod_lista_base = cod_lista_base.Replace(",", ".")
+                porcentaje_dependiente = porcentaje_dependiente.Replace(".", "")
+                porcentaje_dependiente = porcentaje_dependiente.Replace(",", ".")
 
                 If PrecioVentabase > 0 Then
-                    sql += "UPDATE PRECIO SET PRECIOVENTA = " & PrecioVentaCalculo & ",  ESTADO= 0, CODPRIORIDAD = " & CodPrioridad & ", CODTIPOCLIENTE = 1,  CODLISTABASE = " & CodLista & ", PORCENTAJE = " & cod_lista_base & ",  REDONDEO = " & dtdependiente.Rows(i)("REDONDEO") & "  WHERE CODEMPRESA = " & Codigo_Empresa & " AND CODSUCURSAL = " & Codigo_Sucursal & "  AND CODPRODUCTO = " & CodProducto & " AND CODLISTA = " & dtdependiente.Rows(i)("CODLISTA") & "  AND CODMONEDA = " & CodMoneda & " " & vbCrLf
+                    sql += "UPDATE PRECIO SET PRECIOVENTA = " & PrecioVentaCalculo & ",  ESTADO= 0, CODPRIORIDAD = " & CodPrioridad & ", CODTIPOCLIENTE = 1,  CODLISTABASE = " & CodLista & ", PORCENTAJE = " & porcentaje_dependiente & ",  REDONDEO = " & dtdependiente.Rows(i)("REDONDEO") & "  WHERE CODEMPRESA = " & Codigo_Empresa & " AND CODSUCURSAL = " & Codigo_Sucursal & "  AND CODPRODUCTO = " & CodProducto & " AND CODLISTA = " & dtdependiente.Rows(i)("CODLISTA") & "  AND CODMONEDA = " & CodMoneda & " " & vbCrLf
 
                 Else
 
@@ -460,7 +447,7 @@ Public Class sentMantenimientoPrecio
                     " CODMONEDA,CODEMPRESA, PRECIOVENTA,CODPRIORIDAD,CODLISTABASE,PORCENTAJE,REDONDEO, " & _
                     " CODUSUARIO, FECGRA,ESTADO) " & vbCrLf & _
                     " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente.Rows(i)("CODLISTA") & ", 1, " & CodMoneda & ",  " & _
-                    Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & CodLista & ", " & cod_lista_base & ",  " & _
+                    Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & CodLista & ", " & porcentaje_dependiente & ",  " & _
                     dtdependiente.Rows(i)("REDONDEO") & ", " & Codigo_Usuario & ", GETDATE(), 0 )" & vbCrLf
 
                 End If
@@ -471,27 +458,25 @@ Public Class sentMantenimientoPrecio
 
                 If dtdependiente2.Rows.Count > 0 Then
 
-                    Dim precioventadependiente As String = precioventaExistente
-
                     For ii As Integer = 0 To dtdependiente2.Rows.Count - 1
 
                         PrecioVentabase = Decimal.Zero
                         PrecioVentaCalculo = ""
-                        cod_lista_base = ""
+                        porcentaje_dependiente = ""
 
                         'existe?
                         PrecioVentabase = VerificaExistencia(dtdependiente2.Rows(ii)("CODLISTA"), CodMoneda, Codigo_Sucursal, CodProducto, Codigo_Empresa)
-                        cod_lista_base = dtdependiente2.Rows(ii)("PORCENTAJE")
+                        porcentaje_dependiente = dtdependiente2.Rows(ii)("PORCENTAJE")
                         ' The second level builds on the first-level result. For example, 190 at
                         ' +10 gives 209.
-                        PrecioVentaCalculo = Math.Round(CDec(precioventadependiente) + ((CDec(precioventadependiente) * CDec(cod_lista_base)) / 100), 5)
+                        PrecioVentaCalculo = Math.Round(CDec(precioventadependiente) + ((CDec(precioventadependiente) * CDec(porcentaje_dependiente)) / 100), 5)
                         PrecioVentaCalculo = PrecioVentaCalculo.Replace(".", "")
                         PrecioVentaCalculo = PrecioVentaCalculo.Replace(",", ".")
-                        cod_lista_base = cod_lista_base.Replace(".", "")
-                        cod_lista_base = cod_lista_base.Replace(",", ".")
+                        porcentaje_dependiente = porcentaje_dependiente.Replace(".", "")
+                        porcentaje_dependiente = porcentaje_dependiente.Replace(",", ".")
 
                         If PrecioVentabase > 0 Then
-                            sql += "UPDATE PRECIO SET PRECIOVENTA = " & PrecioVentaCalculo & ",  ESTADO= 0, CODPRIORIDAD = " & CodPrioridad & ", CODTIPOCLIENTE = 1,  CODLISTABASE = " & dtdependiente.Rows(i)("CODLISTA") & ", PORCENTAJE = " & cod_lista_base & ",  REDONDEO = " & dtdependiente2.Rows(ii)("REDONDEO") & "  WHERE CODEMPRESA = " & Codigo_Empresa & " AND CODSUCURSAL = " & Codigo_Sucursal & "  AND CODPRODUCTO = " & CodProducto & " AND CODLISTA = " & dtdependiente2.Rows(ii)("CODLISTA") & "  AND CODMONEDA = " & CodMoneda & " " & vbCrLf
+                            sql += "UPDATE PRECIO SET PRECIOVENTA = " & PrecioVentaCalculo & ",  ESTADO= 0, CODPRIORIDAD = " & CodPrioridad & ", CODTIPOCLIENTE = 1,  CODLISTABASE = " & dtdependiente.Rows(i)("CODLISTA") & ", PORCENTAJE = " & porcentaje_dependiente & ",  REDONDEO = " & dtdependiente2.Rows(ii)("REDONDEO") & "  WHERE CODEMPRESA = " & Codigo_Empresa & " AND CODSUCURSAL = " & Codigo_Sucursal & "  AND CODPRODUCTO = " & CodProducto & " AND CODLISTA = " & dtdependiente2.Rows(ii)("CODLISTA") & "  AND CODMONEDA = " & CodMoneda & " " & vbCrLf
 
                         Else
                             'no existe
@@ -499,7 +484,7 @@ Public Class sentMantenimientoPrecio
                             " CODMONEDA,CODEMPRESA, PRECIOVENTA,CODPRIORIDAD,CODLISTABASE,PORCENTAJE,REDONDEO, " & _
                             " CODUSUARIO, FECGRA,ESTADO) " & vbCrLf & _
                             " VALUES(" & CodProducto & "," & Codigo_Sucursal & "," & dtdependiente2.Rows(ii)("CODLISTA") & ", 1, " & CodMoneda & ",  " & _
-                            Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & dtdependiente.Rows(i)("CODLISTA") & ", " & cod_lista_base & ",  " & _
+                            Codigo_Empresa & ", " & PrecioVentaCalculo & ",  " & CodPrioridad & ", " & dtdependiente.Rows(i)("CODLISTA") & ", " & porcentaje_dependiente & ",  " & _
                             dtdependiente2.Rows(ii)("REDONDEO") & ", " & Codigo_Usuario & ", GETDATE(), 0 )" & vbCrLf
                         End If
 
