@@ -109,7 +109,7 @@ namespace TalnoTec
                     // the current culture. A culture that reads month first swaps day and month or
                     // fails. The year is printed with its last two digits, e.g. "24" for 2024.
                     // The space runs place day, month and year on the preprinted form.
-                    row["Campo5"] = Convert.ToString(vFecha.Day) + "                        " + textomes(ref vMes).ToUpper() + "                       " + vFecha.ToString("yy");
+                    row["Campo5"] = vFecha.Day + "                        " + textomes(ref vMes).ToUpper() + "                       " + vFecha.ToString("yy");
                     row["Campo6"] = TablaCobranzas.Rows[j]["CLIENTE"] + " ( " + TablaCobranzas.Rows[j]["NUMCLIENTE"] + " )";
                     // The receipt amount is written in words, followed by a dash filler so nothing
                     // can be added after it.
@@ -127,10 +127,10 @@ namespace TalnoTec
                     for (Int32 i = 0; i <= TablaDescrip.Rows.Count - 1; i++)
                     {
                         if (i == 0)
-                            vDescripcion = ("COBRO " + TablaDescrip.Rows[i]["DESCOMPROBANTE"] + " " + TablaDescrip.Rows[i]["FECHAVENTA"]).ToString();
+                            vDescripcion = "COBRO " + TablaDescrip.Rows[i]["DESCOMPROBANTE"] + " " + TablaDescrip.Rows[i]["FECHAVENTA"];
                         else
                         {
-                            vDescripcion = (vDescripcion + ", " + TablaDescrip.Rows[i]["FECHAVENTA"]).ToString();
+                            vDescripcion = vDescripcion + ", " + TablaDescrip.Rows[i]["FECHAVENTA"];
                         }
                     }
                     // A payment linked to no invoice is printed as an advance payment.
@@ -186,7 +186,7 @@ namespace TalnoTec
                     Int32 vMes = vFecha.Month;
                     // This uses the same date layout as the payment receipt: day, month name and
                     // two-digit year.
-                    row["Campo5"] = Convert.ToString(vFecha.Day) + "                        " + textomes(ref vMes).ToUpper() + "                       " + vFecha.ToString("yy");
+                    row["Campo5"] = vFecha.Day + "                        " + textomes(ref vMes).ToUpper() + "                       " + vFecha.ToString("yy");
                     row["Campo6"] = TablaCobranzas.Rows[j]["OBSERVACION"];
                     row["Campo9"] = Funcion.Funcion.NumeroaLetras(Convert.ToDecimal(TablaCobranzas.Rows[j]["IMPORTE"])) + ".------";
                     row["Numero9"] = TablaCobranzas.Rows[j]["IMPORTE"];

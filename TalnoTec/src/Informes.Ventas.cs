@@ -156,10 +156,9 @@ namespace TalnoTec
 
                     ds.Tables["Cabecera"].Rows.Add(row);
                 }
-                catch (SqlException x)
+                catch (SqlException ex)
                 {
-                    SqlException i = (SqlException)x;
-                    Microsoft.VisualBasic.Interaction.MsgBox(i.ToString(), Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
+                    Microsoft.VisualBasic.Interaction.MsgBox(ex.ToString(), Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
                 }
                 finally
                 {
@@ -169,8 +168,7 @@ namespace TalnoTec
 
             catch (Exception ex)
             {
-                Exception xx = (Exception)ex;
-                Microsoft.VisualBasic.Interaction.MsgBox(xx.ToString(), Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
+                Microsoft.VisualBasic.Interaction.MsgBox(ex.ToString(), Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
             }
             finally
             {
@@ -294,8 +292,7 @@ namespace TalnoTec
 
             catch (Exception ex)
             {
-                Exception xx = (Exception)ex;
-                Microsoft.VisualBasic.Interaction.MsgBox(xx.ToString(), Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
+                Microsoft.VisualBasic.Interaction.MsgBox(ex.ToString(), Microsoft.VisualBasic.MsgBoxStyle.OkOnly, null);
             }
             finally
             {

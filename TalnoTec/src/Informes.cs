@@ -261,7 +261,7 @@ namespace TalnoTec
                     row["Campo2"] = dr["CAJA"];
                     row["Campo3"] = dr["CONCEPTO"];
                     row["Campo4"] = dr["NUMMONEDA"];
-                    if (Microsoft.VisualBasic.CompilerServices.Conversions.ToBoolean(Microsoft.VisualBasic.CompilerServices.Operators.NotObject(Microsoft.VisualBasic.CompilerServices.Operators.ConditionalCompareObjectEqual(dr["MOVIMIENTO"], 2, false))))
+                    if (!Microsoft.VisualBasic.CompilerServices.Operators.ConditionalCompareObjectEqual(dr["MOVIMIENTO"], 2, false))
                     {
 
                         row["Numero1"] = dr["IMPORTE"];
