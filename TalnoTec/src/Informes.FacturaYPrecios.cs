@@ -15,7 +15,7 @@ namespace TalnoTec
             decimal desc = 0;
             long tipoventa = 0;
             decimal totalven = 0, descuento = 0, tiva = 0, totalgravado = 0;
-            decimal totalexenta10 = 0;
+            decimal totalexenta = 0;
             ds.Clear();
             sql = "";
             sql = "/*CABECERA*/ "
@@ -73,7 +73,7 @@ namespace TalnoTec
                         ds.Tables["Cabecera"].Rows.Add(row);
                     }
 
-                    decimal monto = 0, divide = 0, importe = 0, grav5 = 0, grav10 = 0, dolares = 0, ifresultado = 0;
+                    decimal monto = 0, cantidad = 0, importe = 0, grav5 = 0, grav10 = 0, totalfactura = 0, ifresultado = 0;
                     decimal descexenta = 0, desciva10 = 0, descimporte = 0, desc5 = 0, desc10 = 0;
                     for (int j = 0; j <= tabla.Rows.Count - 1; j++)
                     {
@@ -133,21 +133,21 @@ namespace TalnoTec
                                 row["Campo8"] = tabla.Rows[j]["DESPRODUCTO"];
                             row["Numero2"] = tabla.Rows[j]["PRECIOVENTABRUTO"];
                             monto = Convert.ToDecimal(tabla.Rows[j]["PRECIOVENTABRUTO"]);
-                            divide = Convert.ToDecimal(tabla.Rows[j]["CANTIDADVENTA"]);
+                            cantidad = Convert.ToDecimal(tabla.Rows[j]["CANTIDADVENTA"]);
                             // totalven starts as the gross sum before discounts. It is turned into
                             // the invoice total further down.
-                            totalven += (monto * divide);
+                            totalven += (monto * cantidad);
                             desc = Convert.ToDecimal(tabla.Rows[j]["DESC"]);
 
                             if (Convert.ToDecimal(tabla.Rows[j]["IVA"]) == 0)
                             {
-                                importe = monto * divide;
+                                importe = monto * cantidad;
                                 row["Numero3"] = Math.Round(importe, candecimales);
                                 row["Numero4"] = 0;
                                 row["Numero5"] = 0;
                                 // A line discount is a percentage of price * quantity. For
                                 // example, price 1000, quantity 3 and desc 10 give 300.
-                                descexenta += ((monto * desc * divide) / 100);
+                                descexenta += ((monto * desc * cantidad) / 100);
                             }
                             else
                             {
@@ -155,23 +155,23 @@ namespace TalnoTec
                                 switch (Convert.ToDecimal(tabla.Rows[j]["IVA"]))
                                 {
                                     case 5:
-                                        importe = monto * divide;
+                                        importe = monto * cantidad;
                                         row["Numero4"] = Math.Round(importe, candecimales);
                                         row["Numero5"] = 0;
-                                        grav5 += (monto * divide);
+                                        grav5 += (monto * cantidad);
                                         // ifresultado first accumulates the 5% line discounts.
                                         // Further down it is reused for the reconciliation
                                         // difference.
-                                        ifresultado += (monto * desc * divide) / 100;
+                                        ifresultado += (monto * desc * cantidad) / 100;
                                         break;
                                     case 10:
                                         row["Numero4"] = 0;
-                                        importe = monto * divide;
+                                        importe = monto * cantidad;
                                         row["Numero5"] = Math.Round(importe, candecimales);
                                         // Each 10% line is rounded to candecimales before being
                                         // summed. 5% lines are summed unrounded.
-                                        grav10 += (Math.Round(monto * divide, candecimales));
-                                        desciva10 += (monto * desc * divide) / 100;
+                                        grav10 += (Math.Round(monto * cantidad, candecimales));
+                                        desciva10 += (monto * desc * cantidad) / 100;
                                         break;
                                 }
                             }
@@ -180,21 +180,21 @@ namespace TalnoTec
                         else
                         {
                             monto = Convert.ToDecimal(tabla.Rows[j]["PRECIOVENTABRUTO"]);
-                            divide = Convert.ToDecimal(tabla.Rows[j]["CANTIDADVENTA"]);
-                            totalven += (monto * divide);
+                            cantidad = Convert.ToDecimal(tabla.Rows[j]["CANTIDADVENTA"]);
+                            totalven += (monto * cantidad);
                             desc = Convert.ToDecimal(tabla.Rows[j]["DESC"]);
-                            if (Convert.ToDecimal(tabla.Rows[j]["IVA"]) == 0) descexenta += ((monto * desc * divide) / 100);
+                            if (Convert.ToDecimal(tabla.Rows[j]["IVA"]) == 0) descexenta += ((monto * desc * cantidad) / 100);
                             else
                             {
                                 switch (Convert.ToDecimal(tabla.Rows[j]["IVA"]))
                                 {
                                     case 5:
-                                        grav5 += (monto * divide);
-                                        ifresultado += (monto * desc * divide) / 100;
+                                        grav5 += (monto * cantidad);
+                                        ifresultado += (monto * desc * cantidad) / 100;
                                         break;
                                     case 10:
-                                        grav10 += (Math.Round(monto * divide, candecimales));
-                                        desciva10 += (monto * desc * divide) / 100;
+                                        grav10 += (Math.Round(monto * cantidad, candecimales));
+                                        desciva10 += (monto * desc * cantidad) / 100;
                                         break;
                                 }
                             }
@@ -205,7 +205,7 @@ namespace TalnoTec
                         // last row are the ones kept. From here on, desc holds the invoice-level
                         // percentage, no longer the line discount.
                         desc = Convert.ToDecimal(tabla.Rows[j]["PORCENTAJEDESCUENTO"]);
-                        totalexenta10 = Convert.ToDecimal(tabla.Rows[j]["TOTALEXENTA"]);
+                        totalexenta = Convert.ToDecimal(tabla.Rows[j]["TOTALEXENTA"]);
                         totalgravado = Convert.ToDecimal(tabla.Rows[j]["TOTALGRAVADA"]);
                         tiva = Convert.ToDecimal(tabla.Rows[j]["TOTALIVA"]);
                         descuento = Convert.ToDecimal(tabla.Rows[j]["TOTALDESCUENTO"]);
@@ -254,7 +254,7 @@ namespace TalnoTec
                         row["Campo8"] = "SUB TOTALES SIN DESCUENTO";
                         // The exempt subtotal comes from the stored total, while the taxed
                         // subtotals come from the line sums.
-                        row["Numero3"] = totalexenta10;
+                        row["Numero3"] = totalexenta;
                         row["Numero4"] = Math.Round(grav5, candecimales);
                         row["Numero5"] = Math.Round(grav10, candecimales);
                         ds.Tables["Detalle"].Rows.Add(row);
@@ -271,7 +271,7 @@ namespace TalnoTec
                             row["Campo8"] = "DESCUENTO " + Math.Round(desc, candecimales) + " %";
                             // The exempt discount is taken from the stored TOTALEXENTA, not from
                             // the line sum.
-                            descimporte = Math.Round((totalexenta10 * desc) / 100, candecimales);
+                            descimporte = Math.Round((totalexenta * desc) / 100, candecimales);
                             if (grav5 > 0)
                                 desc5 = Math.Round((grav5 * desc) / 100, candecimales);
                             if (grav10 > 0)
@@ -326,11 +326,11 @@ namespace TalnoTec
                     // total rebuilt from the lines. Any difference is pushed into the 5% bucket,
                     // or into the 10% bucket if there is no 5%, so the footer buckets match the
                     // stored total. If both buckets are zero, no bucket absorbs it.
-                    dolares = totalexenta10 + totalgravado + tiva - descuento;
+                    totalfactura = totalexenta + totalgravado + tiva - descuento;
 
-                    if (dolares > totalven)
+                    if (totalfactura > totalven)
                     {
-                        ifresultado = ((totalexenta10 + totalgravado + tiva) - descuento) - totalven;
+                        ifresultado = ((totalexenta + totalgravado + tiva) - descuento) - totalven;
                         if (grav5 > 0)
                             grav5 += ifresultado;
                         else if (grav10 > 0)
@@ -338,9 +338,9 @@ namespace TalnoTec
                     }
                     else
                     {
-                        if (dolares < totalven)
+                        if (totalfactura < totalven)
                         {
-                            ifresultado = totalven - ((totalexenta10 + totalgravado + tiva) - descuento);
+                            ifresultado = totalven - ((totalexenta + totalgravado + tiva) - descuento);
                             if (grav5 > 0)
                                 grav5 -= ifresultado;
                             else if (grav10 > 0)
@@ -349,13 +349,13 @@ namespace TalnoTec
                     }
 
                     // The footer total is always the stored figure, not the rebuilt one.
-                    monto = (totalexenta10 + totalgravado + tiva) - descuento;
+                    monto = (totalexenta + totalgravado + tiva) - descuento;
 
                     row["Campo1"] = i;
                     row["Campo8"] = "PIE";
                     // Footer amounts per bucket are net of the discount computed above.
                     // descimporte, desc5 and desc10 are 0 when there was no discount.
-                    row["Numero6"] = Math.Round(totalexenta10 - descimporte, candecimales);
+                    row["Numero6"] = Math.Round(totalexenta - descimporte, candecimales);
                     row["Numero7"] = Math.Round(grav5 - desc5, candecimales);
                     row["Numero8"] = Math.Round(grav10 - desc10, candecimales);
                     row["Numero9"] = Math.Round(monto, candecimales);

@@ -205,7 +205,7 @@ namespace TalnoTec
 
         public DataTable RetornaVentasCobradas(string CodCobranza)
         {
-            DataTable c = new DataTable();
+            DataTable tabla = new DataTable();
             sql = "";
             // Style 103 gives dd/mm/yyyy, and characters 4 to 10 keep only the "mm/yyyy" part,
             // e.g. "15/03/2024" becomes "03/2024".
@@ -225,7 +225,7 @@ namespace TalnoTec
                 // is passed as DBNull.
                 cmd.Parameters.AddWithValue("@CodCobranza", (object)CodCobranza ?? DBNull.Value);
                 da = new SqlDataAdapter(cmd);
-                da.Fill(c);
+                da.Fill(tabla);
             }
             catch (Exception e)
             { MessageBox.Show(e.ToString()); }
@@ -236,7 +236,7 @@ namespace TalnoTec
                 cmd.Parameters.Clear();
                 ser.Cerrar(ref sqlc);
             }
-            return c;
+            return tabla;
         }
 
         /// <summary>
