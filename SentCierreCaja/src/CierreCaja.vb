@@ -22,7 +22,7 @@ Public Class CierreCaja
     Dim strFecha As String
     Dim formato As New CultureInfo("es-PY", True)
     Dim fecha As Date
-    Dim b As Date
+    Dim fechaActual As Date
     Dim cotizacion1 As String, cotizacion2 As String, importe As String, moneda As String
     Dim i As Integer
 #End Region

@@ -17,7 +17,7 @@ Public Class CierreCaja
     Dim strFecha As String
     Dim formato As CultureInfo
     Dim fecha As Date
-    Dim b As Date
+    Dim fechaActual As Date
 
     Dim cotizacion1 As String
     Dim cotizacion2 As String

@@ -23,7 +23,7 @@ Public Class SaldoCliente
     Private strFecha As String
     Private formato As New CultureInfo("es-PY", True)
     Private fecha As Date
-    Private b As Date
+    Private fechaActual As Date
     ''' <summary>
     ''' Returns only instalments with a positive balance, earliest due date first. FACPAG is always
     ''' 1 and CODPAGARE always 0 here.

@@ -27,7 +27,7 @@ Public Class Ventas
     Private ds As DataSet
     Private strFecha As String
     Private formato As New Globalization.CultureInfo("es-PY", True)
-    Private fecha, b As Date
+    Private fecha, fechaActual As Date
 
     Public Sub New()
         ser = New ABD
@@ -47,7 +47,7 @@ Public Class Ventas
         ser.Abrir(sqlc)
         Dim codigo_ultimo_registrado As Long
         Dim codigo_ultimo_insertado As Long
-        Dim precio As String
+        Dim importeCuota As String
         Dim cantidad As String
         Dim precioVentaBruto As String
         Dim precioVentaNeto As String
@@ -123,7 +123,7 @@ Public Class Ventas
             End If
             cmd.Parameters.Clear()
 
-            Dim codigo As String = "NULL"
+            Dim usuAut As String = "NULL"
             Dim usuDesc As String = "NULL"
 
             sql = ""
@@ -145,9 +145,9 @@ Public Class Ventas
                         End If
 
                         If IsDBNull(dr("USUAUT")) Then
-                            codigo = "NULL"
+                            usuAut = "NULL"
                         Else
-                            codigo = dr.Item("USUAUT")
+                            usuAut = dr.Item("USUAUT")
                         End If
                     End If
 
@@ -155,7 +155,7 @@ Public Class Ventas
                 dr.Close()
                 sql = ""
                 sql = " INSERT INTO AUTORIZACIONDESCUENTO (CODVENTA, USUDESCUENTO, USUAUT) " & _
-                    " VALUES(" & codigo_ultimo_insertado & ", " & usuDesc & ", " & codigo & " ) "
+                    " VALUES(" & codigo_ultimo_insertado & ", " & usuDesc & ", " & usuAut & " ) "
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
 
@@ -234,9 +234,9 @@ Public Class Ventas
 
             sql = ""
             For i = 0 To detcobranza.Rows.Count - 1
-                precio = detcobranza.Rows(i).Item("Importe")
-                precio = precio.Replace(".", "")
-                precio = precio.Replace(",", ".")
+                importeCuota = detcobranza.Rows(i).Item("Importe")
+                importeCuota = importeCuota.Replace(".", "")
+                importeCuota = importeCuota.Replace(",", ".")
                 sql = ""
                 sql = "INSERT INTO FACTURACOBRAR(CODVENTA, CODNUMEROCUOTA, CODUSUARIO, CODEMPRESA, FECHAVCTO, IMPORTECUOTA, SALDOCUOTA, FECGRA, CODCLIENTE, CODPRODUCTO) " & _
                 "VALUES (" & codigo_ultimo_insertado & ", @CUOTA, " & codUsuario & ", " & codEmpresa & ", @VENCIMIENTO, @IMPORTE, @IMPORTE, GETDATE(), " & codCliente & ", @PRODUCTO) "
@@ -244,7 +244,7 @@ Public Class Ventas
                 cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@CUOTA", detcobranza.Rows(i).Item("CUOTA"))
                 cmd.Parameters.AddWithValue("@VENCIMIENTO", detcobranza.Rows(i).Item("VENCIMIENTO"))
-                cmd.Parameters.AddWithValue("@IMPORTE", ValorNumerico(precio))
+                cmd.Parameters.AddWithValue("@IMPORTE", ValorNumerico(importeCuota))
                 cmd.Parameters.AddWithValue("@PRODUCTO", detalles.Rows(0).Item("CODPRODUCTO"))
                 cmd.ExecuteNonQuery()
                 cmd.Parameters.Clear()
@@ -440,7 +440,7 @@ Public Class Ventas
             Next
 
             'INSERTANDO DATOS DE AUDITORIA.
-            auditoria.InsertarMovimiento("Ventas", objFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codSucursal, codEmpresa), objFuncion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", codComprobante, codEmpresa) & "  ", NumComprobante, objFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaVenta, Now.ToShortDateString, "CLIENTE : " & objFuncion.Descripcion_Tabla("RTRIM(APELLIDO) + ' ' + RTRIM(NOMBRE)", "CLIENTES", "CODCLIENTE", codCliente, codEmpresa), precio, detalles.Rows.Count, 1, 0, 0, codUsuario, codEmpresa, cmd)
+            auditoria.InsertarMovimiento("Ventas", objFuncion.Descripcion_Tabla("DESSUCURSAL", "SUCURSAL", "CODSUCURSAL", codSucursal, codEmpresa), objFuncion.Descripcion_Tabla("DESCOMPROBANTE", "TIPOCOMPROBANTE", "CODCOMPROBANTE", codComprobante, codEmpresa) & "  ", NumComprobante, objFuncion.Descripcion_Tabla("DESMONEDA", "MONEDA", "CODMONEDA", codMoneda, codEmpresa), cotizacion1, cotizacion2, fechaVenta, Now.ToShortDateString, "CLIENTE : " & objFuncion.Descripcion_Tabla("RTRIM(APELLIDO) + ' ' + RTRIM(NOMBRE)", "CLIENTES", "CODCLIENTE", codCliente, codEmpresa), importeCuota, detalles.Rows.Count, 1, 0, 0, codUsuario, codEmpresa, cmd)
 
             myTrans.Commit()
         Catch excepcion As Exception
@@ -1151,8 +1151,8 @@ Public Class Ventas
         myTrans = sqlc.BeginTransaction(IsolationLevel.ReadUncommitted, "Comisionventas")
         cmd.Connection = sqlc
         cmd.Transaction = myTrans
-        b = Date.Parse(Now.ToString(formato), formato)
-        strFecha = b
+        fechaActual = Date.Parse(Now.ToString(formato), formato)
+        strFecha = fechaActual
         Try
             Dim comision As String
             Dim i As Integer
