@@ -14,7 +14,7 @@ Public Class SaldoCliente
     Dim ser As New BD.ABD
     Dim max As New Funcion.Funcion
     Dim sentFuncion As New Funcion.Funcion
-    Dim sentFuncion2 As New Funcion.Cadenas
+    Dim cadenas As New Funcion.Cadenas
 
     Dim codA As Long
     Dim costo_promedio As Decimal
